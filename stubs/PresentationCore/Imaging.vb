@@ -1,0 +1,137 @@
+' Stand-in for the WPF imaging classes of PresentationCore that TiffDLL200 calls (Mono has no
+' WPF). Only those members exist; the decoding and encoding are handed on to System.Drawing.
+' The enum numbers are those of the reference assemblies that TiffDLL200 is compiled against.
+
+Namespace System.Windows.Media.Imaging
+
+    Public Enum BitmapCreateOptions
+        None = 0
+    End Enum
+
+    Public Enum BitmapCacheOption
+        None = 2
+    End Enum
+
+    Public Enum TiffCompressOption
+        Ccitt4 = 3
+    End Enum
+
+    ''' <summary>A decoded picture, kept as a System.Drawing bitmap.</summary>
+    Public MustInherit Class BitmapSource
+        Friend Picture As Bitmap
+
+        Public ReadOnly Property PixelWidth As Integer
+            Get
+                Return Picture.Width
+            End Get
+        End Property
+
+        Public ReadOnly Property PixelHeight As Integer
+            Get
+                Return Picture.Height
+            End Get
+        End Property
+    End Class
+
+    Public Class BitmapFrame
+        Inherits BitmapSource
+
+        Public Shared Function Create(ByVal source As BitmapSource) As BitmapFrame
+            Return New BitmapFrame With {.Picture = source.Picture}
+        End Function
+    End Class
+
+    Public MustInherit Class BitmapDecoder
+        Protected ReadOnly pages As New List(Of BitmapFrame)
+
+        Public ReadOnly Property Frames As ReadOnlyCollection(Of BitmapFrame)
+            Get
+                Return pages.AsReadOnly()
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>Decodes every page of a TIFF stream.</summary>
+    Public Class TiffBitmapDecoder
+        Inherits BitmapDecoder
+
+        Public Sub New(ByVal stream As IO.Stream, ByVal createOptions As BitmapCreateOptions, ByVal cacheOption As BitmapCacheOption)
+            Using tiff As Image = Image.FromStream(stream)
+                For page As Integer = 0 To tiff.GetFrameCount(FrameDimension.Page) - 1
+                    tiff.SelectActiveFrame(FrameDimension.Page, page)
+                    ' New Bitmap copies the active page; Clone would give page 1.
+                    Dim copy As New Bitmap(tiff)
+                    copy.SetResolution(tiff.HorizontalResolution, tiff.VerticalResolution)
+                    pages.Add(New BitmapFrame With {.Picture = copy})
+                Next
+            End Using
+        End Sub
+    End Class
+
+    ''' <summary>Reads a picture from StreamSource when EndInit is called.</summary>
+    Public Class BitmapImage
+        Inherits BitmapSource
+
+        Public Property StreamSource As IO.Stream
+        Public Property DecodePixelWidth As Integer
+        Public Property DecodePixelHeight As Integer
+
+        Public Sub BeginInit()
+        End Sub
+
+        Public Sub EndInit()
+            Using decoded As New Bitmap(StreamSource)
+                Picture = New Bitmap(decoded)
+                Picture.SetResolution(decoded.HorizontalResolution, decoded.VerticalResolution)
+            End Using
+        End Sub
+    End Class
+
+    Public MustInherit Class BitmapEncoder
+        Public Property Frames As IList(Of BitmapFrame) = New List(Of BitmapFrame)
+
+        ''' <summary>Writes the first frame.</summary>
+        Public Sub Save(ByVal stream As IO.Stream)
+            Encode(Frames(0).Picture, stream)
+        End Sub
+
+        Protected MustOverride Sub Encode(ByVal picture As Bitmap, ByVal stream As IO.Stream)
+    End Class
+
+    Public Class BmpBitmapEncoder
+        Inherits BitmapEncoder
+
+        Protected Overrides Sub Encode(ByVal picture As Bitmap, ByVal stream As IO.Stream)
+            picture.Save(stream, ImageFormat.Bmp)
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Writes a TIFF. With Ccitt4 the page is first made black and white, as a bilevel encoder
+    ''' does; it is stored at 24 bits, the depth libgdiplus can write.
+    ''' </summary>
+    Public Class TiffBitmapEncoder
+        Inherits BitmapEncoder
+
+        Public Property Compression As TiffCompressOption
+
+        Protected Overrides Sub Encode(ByVal picture As Bitmap, ByVal stream As IO.Stream)
+            If Compression <> TiffCompressOption.Ccitt4 Then
+                picture.Save(stream, ImageFormat.Tiff)
+                Return
+            End If
+            Using mono As New Bitmap(picture.Width, picture.Height, PixelFormat.Format24bppRgb)
+                mono.SetResolution(picture.HorizontalResolution, picture.VerticalResolution)
+                For y As Integer = 0 To picture.Height - 1
+                    For x As Integer = 0 To picture.Width - 1
+                        Dim c As Color = picture.GetPixel(x, y)
+                        Dim luminance As Integer = (c.R * 299 + c.G * 587 + c.B * 114) \ 1000
+                        mono.SetPixel(x, y, If(luminance < 128, Color.Black, Color.White))
+                    Next
+                Next
+                mono.Save(stream, ImageFormat.Tiff)
+            End Using
+        End Sub
+    End Class
+
+End Namespace
