@@ -1,0 +1,133 @@
+''' <summary>
+''' Runs Cmd200.exe under Mono as a user does and makes the pages the tests read. Each test works
+''' in a folder of its own, which is also the child's XDG_CONFIG_HOME, so its error log and temp
+''' copies stay apart from other tests.
+''' </summary>
+Public Class Folder
+    Implements IDisposable
+
+    Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "tiffdll-test-" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        Directory.CreateDirectory(Root)
+    End Sub
+
+    Public Function File(ByVal name As String) As String
+        Return Path.Combine(Root, name)
+    End Function
+
+    ''' <summary>The error log that Cmd200 names under the application-data folder.</summary>
+    Public ReadOnly Property ErrorLog As String
+        Get
+            Return Path.Combine(Root, "config", "TiffDLL200", "errorlog.txt")
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Runs Cmd200 with one command string and returns the exit code as the shell sees it
+    ''' (modulo 256). A demo run, which writes NAME_DEMOMESSAGE.png and no output, is run again.
+    ''' </summary>
+    Public Function Cmd(ByVal command As String) As Integer
+        Do
+            Dim info As New ProcessStartInfo("mono", """" & Path.Combine(Program.OutDir, "Cmd200.exe") & """ """ & command & """")
+            info.UseShellExecute = False
+            info.EnvironmentVariables("XDG_CONFIG_HOME") = Path.Combine(Root, "config")
+            Using p As Process = Process.Start(info)
+                If Not p.WaitForExit(180000) Then
+                    p.Kill()
+                    Throw New TimeoutException("Cmd200 did not end: " & command)
+                End If
+                Dim demo As String() = Directory.GetFiles(Root, "*_DEMOMESSAGE.png", SearchOption.AllDirectories)
+                If demo.Length = 0 Then Return p.ExitCode And 255
+                For Each f As String In demo
+                    IO.File.Delete(f)
+                Next
+            End Using
+        Loop
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            Directory.Delete(Root, True)
+        Catch ex As IOException
+        End Try
+    End Sub
+End Class
+
+Public Module Program
+    Public ReadOnly Property OutDir As String
+        Get
+            Return Path.GetDirectoryName(GetType(Folder).Assembly.Location)
+        End Get
+    End Property
+
+    ''' <summary>A white 24-bit page with the given dpi, drawn on by draw.</summary>
+    Public Function Page(ByVal width As Integer, ByVal height As Integer, ByVal dpi As Single, Optional ByVal draw As Action(Of Graphics) = Nothing) As Bitmap
+        Dim bmp As New Bitmap(width, height, PixelFormat.Format24bppRgb)
+        bmp.SetResolution(dpi, dpi)
+        Using g As Graphics = Graphics.FromImage(bmp)
+            g.Clear(Color.White)
+            If draw IsNot Nothing Then draw(g)
+        End Using
+        Return bmp
+    End Function
+
+    Public Sub SavePage(ByVal file As String, ByVal page As Bitmap, Optional ByVal format As ImageFormat = Nothing)
+        page.Save(file, If(format, ImageFormat.Tiff))
+        page.Dispose()
+    End Sub
+
+    ''' <summary>Joins single-page TIFFs into one multi-page TIFF with tiffcp.</summary>
+    Public Sub JoinTiff(ByVal output As String, ParamArray pages As String())
+        Dim args As String = String.Join(" ", Array.ConvertAll(pages, Function(f) """" & f & """")) & " """ & output & """"
+        Using p As Process = Process.Start(New ProcessStartInfo("tiffcp", args) With {.UseShellExecute = False})
+            p.WaitForExit()
+            Assert.Equal(0, p.ExitCode)
+        End Using
+    End Sub
+
+    ''' <summary>Loads a picture without keeping its file open.</summary>
+    Public Function Load(ByVal file As String) As Bitmap
+        Using b As New Bitmap(file)
+            Return New Bitmap(b)
+        End Using
+    End Function
+
+    Public Function Near(ByVal a As Color, ByVal b As Color, Optional ByVal tolerance As Integer = 8) As Boolean
+        Return Math.Abs(CInt(a.R) - b.R) <= tolerance AndAlso Math.Abs(CInt(a.G) - b.G) <= tolerance AndAlso Math.Abs(CInt(a.B) - b.B) <= tolerance
+    End Function
+
+    ''' <summary>True when every pixel of a matches b within the tolerance.</summary>
+    Public Function SamePicture(ByVal a As Bitmap, ByVal b As Bitmap, Optional ByVal tolerance As Integer = 8) As Boolean
+        If a.Width <> b.Width OrElse a.Height <> b.Height Then Return False
+        For y As Integer = 0 To a.Height - 1
+            For x As Integer = 0 To a.Width - 1
+                If Not Near(a.GetPixel(x, y), b.GetPixel(x, y), tolerance) Then Return False
+            Next
+        Next
+        Return True
+    End Function
+
+    ''' <summary>The mean difference of two same-sized pictures per channel, 0 to 255.</summary>
+    Public Function MeanDifference(ByVal a As Bitmap, ByVal b As Bitmap) As Double
+        Dim sum As Double = 0
+        For y As Integer = 0 To a.Height - 1
+            For x As Integer = 0 To a.Width - 1
+                Dim p As Color = a.GetPixel(x, y), q As Color = b.GetPixel(x, y)
+                sum += Math.Abs(CInt(p.R) - q.R) + Math.Abs(CInt(p.G) - q.G) + Math.Abs(CInt(p.B) - q.B)
+            Next
+        Next
+        Return sum / (3.0 * a.Width * a.Height)
+    End Function
+
+    ''' <summary>Counts the pixels darker than mid grey in a rectangle.</summary>
+    Public Function DarkPixels(ByVal b As Bitmap, ByVal area As Rectangle) As Integer
+        Dim n As Integer = 0
+        For y As Integer = Math.Max(0, area.Top) To Math.Min(b.Height, area.Bottom) - 1
+            For x As Integer = Math.Max(0, area.Left) To Math.Min(b.Width, area.Right) - 1
+                If b.GetPixel(x, y).GetBrightness() < 0.5 Then n += 1
+            Next
+        Next
+        Return n
+    End Function
+End Module
