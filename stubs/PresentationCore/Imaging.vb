@@ -61,7 +61,8 @@ Namespace System.Windows.Media.Imaging
                     tiff.SelectActiveFrame(FrameDimension.Page, page)
                     ' New Bitmap copies the active page; Clone would give page 1.
                     Dim copy As New Bitmap(tiff)
-                    copy.SetResolution(tiff.HorizontalResolution, tiff.VerticalResolution)
+                    ' A page without a resolution tag reads as 0 dpi; it keeps the default then.
+                    If tiff.HorizontalResolution > 0 AndAlso tiff.VerticalResolution > 0 Then copy.SetResolution(tiff.HorizontalResolution, tiff.VerticalResolution)
                     pages.Add(New BitmapFrame With {.Picture = copy})
                 Next
             End Using
