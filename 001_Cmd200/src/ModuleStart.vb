@@ -74,7 +74,7 @@ Module ModuleStart
         commandline = cmd.Split("|") ' split into commands
         merging = False
 
-        tiff.init.ErrorLogfile = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\TiffDLL200\errorlog.txt"
+        tiff.init.ErrorLogfile = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "TiffDLL200", "errorlog.txt")
         Try
             For pr = 0 To commandline.GetUpperBound(0)
                 Dim cmdl As String = commandline(pr).Trim
@@ -116,14 +116,14 @@ Module ModuleStart
                             Dim mf As Integer = 0
                             For Each s In cc(1).Split(",")
                                 If s.Trim <> "" Then
-                                    ' A name without a drive path takes the folder of the last
-                                    ' full path seen. For "C:\in\a.tif,b.tif", b.tif becomes
-                                    ' "C:\in\b.tif". Until a full path appears s0 is empty, so a
-                                    ' bare name becomes "\name".
-                                    If s.IndexOf(":\") > 0 Then
+                                    ' A name that is not rooted takes the folder of the last
+                                    ' full path seen. For "/in/a.tif,b.tif" (on Windows
+                                    ' "C:\in\a.tif,b.tif"), b.tif becomes "/in/b.tif". Until a
+                                    ' full path appears s0 is empty, so a bare name becomes "/name".
+                                    If System.IO.Path.IsPathRooted(s) Then
                                         s0 = System.IO.Path.GetDirectoryName(s)
                                     Else
-                                        s = s0 & "\" & s
+                                        s = s0 & System.IO.Path.DirectorySeparatorChar & s
                                     End If
                                 End If
                                 tiff.Mergefiles(mf) = s

@@ -453,7 +453,7 @@ Public Class TiffDLL
                         g_message.Clear(Color.White)
                         demotext = "This is a demo version of the TiffDLL200." & Chr(13) & Chr(10) & "This file is created only in DEMO mode." & Chr(13) & Chr(10) & "The file is created at random 1:40."
                         g_message.DrawString(demotext, New Font("Arial", 12), Brushes.Black, 8, 16)
-                        Dim demomessagefile As String = Path.GetDirectoryName(save_filename) & "\" & System.IO.Path.GetFileNameWithoutExtension(save_filename) & "_DEMOMESSAGE.png"
+                        Dim demomessagefile As String = Path.GetDirectoryName(save_filename) & Path.DirectorySeparatorChar & System.IO.Path.GetFileNameWithoutExtension(save_filename) & "_DEMOMESSAGE.png"
                         bmpmessage.Save(demomessagefile, ImageFormat.Png)
                         g_message.Dispose()
                         g_message = Nothing
@@ -556,11 +556,11 @@ Public Class TiffDLL
                             ' 1199 and shows as "00".
                             k = CLng("1" & init.SerialSuffix) + internalcounter - 1
                             newsuffix = k.ToString.Substring(1)
-                            save_filename = System.IO.Path.GetDirectoryName(save_filename_original) & "\" & System.IO.Path.GetFileNameWithoutExtension(save_filename_original) & "." & newsuffix
+                            save_filename = System.IO.Path.GetDirectoryName(save_filename_original) & System.IO.Path.DirectorySeparatorChar & System.IO.Path.GetFileNameWithoutExtension(save_filename_original) & "." & newsuffix
                         Else
                             k = CLng("1" & init.SerialSuffix) + internalcounter - 1
                             newsuffix = k.ToString.Substring(1)
-                            save_filename = System.IO.Path.GetDirectoryName(save_filename_original) & "\" & System.IO.Path.GetFileNameWithoutExtension(save_filename_original) & newsuffix & System.IO.Path.GetExtension(save_filename)
+                            save_filename = System.IO.Path.GetDirectoryName(save_filename_original) & System.IO.Path.DirectorySeparatorChar & System.IO.Path.GetFileNameWithoutExtension(save_filename_original) & newsuffix & System.IO.Path.GetExtension(save_filename)
                         End If
                         If System.IO.File.Exists(save_filename) Then
                             'If overwrite notallowed then stop
@@ -602,7 +602,7 @@ Public Class TiffDLL
                                 ' the file keeps its plain name.
                                 k = CLng("1" & init.SerialSuffix) + internalcounter - 1
                                 newsuffix = k.ToString.Substring(1)
-                                save_filename = System.IO.Path.GetDirectoryName(save_filename_original) & "\" & System.IO.Path.GetFileNameWithoutExtension(save_filename_original) & newsuffix & System.IO.Path.GetExtension(save_filename)
+                                save_filename = System.IO.Path.GetDirectoryName(save_filename_original) & System.IO.Path.DirectorySeparatorChar & System.IO.Path.GetFileNameWithoutExtension(save_filename_original) & newsuffix & System.IO.Path.GetExtension(save_filename)
                                 If System.IO.File.Exists(save_filename) Then
                                     'If overwrite notallowed then stop
                                     If Not init.OverwriteFile Then
@@ -962,7 +962,7 @@ Public Class TiffDLL
                 If serialrequired Then
                     k = CLng("1" & init.SerialSuffix) + internalcounter - 1
                     newsuffix = k.ToString.Substring(1)
-                    save_filename = System.IO.Path.GetDirectoryName(save_filename_original) & "\" & System.IO.Path.GetFileNameWithoutExtension(save_filename_original) & newsuffix & System.IO.Path.GetExtension(save_filename)
+                    save_filename = System.IO.Path.GetDirectoryName(save_filename_original) & System.IO.Path.DirectorySeparatorChar & System.IO.Path.GetFileNameWithoutExtension(save_filename_original) & newsuffix & System.IO.Path.GetExtension(save_filename)
                 End If
                 ' Without serial names, the existence check runs only for the first page, because
                 ' later pages are appended to the same file.
@@ -1114,7 +1114,7 @@ Public Class TiffDLL
 
             If Not Mergefiles(0) = "" Or Not Mergefiles(1) = "" Then
                 'file names in array
-                If Not dirfile = "" And Not dirfile.Trim = "" Then
+                If Not dirfile = "" AndAlso Not dirfile.Trim = "" Then
                     info.lasterror = "Use directory or file array, not both"
                     errorhandling(info.lasterror)
                     Return -71
