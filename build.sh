@@ -24,5 +24,6 @@ cp 002_TiffDLL200/src/TiffDLL200.dll.config "$out/"
 build tests/Tests.vbproj
 
 [ "${1:-}" = "--no-tests" ] && exit 0
+stubs/printer/printer.sh
 runner="$HOME/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 xvfb-run -a mono "$runner" "$out/Tests.dll" -parallel none -noshadow

@@ -77,13 +77,28 @@ Public Module Program
         page.Dispose()
     End Sub
 
-    ''' <summary>Joins single-page TIFFs into one multi-page TIFF with tiffcp.</summary>
-    Public Sub JoinTiff(ByVal output As String, ParamArray pages As String())
-        Dim args As String = String.Join(" ", Array.ConvertAll(pages, Function(f) """" & f & """")) & " """ & output & """"
-        Using p As Process = Process.Start(New ProcessStartInfo("tiffcp", args) With {.UseShellExecute = False})
+    ''' <summary>Runs a command-line tool, checks that it succeeded and returns what it printed.</summary>
+    Public Function Tool(ByVal name As String, ByVal args As String) As String
+        Dim info As New ProcessStartInfo(name, args) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Using p As Process = Process.Start(info)
+            Dim output As String = p.StandardOutput.ReadToEnd()
             p.WaitForExit()
-            Assert.Equal(0, p.ExitCode)
+            Assert.True(p.ExitCode = 0, name & " " & args)
+            Return output
         End Using
+    End Function
+
+    ''' <summary>
+    ''' Joins single-page TIFFs into one multi-page TIFF with tiffcp. libgdiplus writes no
+    ''' resolution into a TIFF, so each page is given 100 dpi first.
+    ''' </summary>
+    Public Sub JoinTiff(ByVal output As String, ParamArray pages As String())
+        For Each page As String In pages
+            For Each tag As String In {"282 100", "283 100", "296 2"}
+                Tool("tiffset", "-s " & tag & " """ & page & """")
+            Next
+        Next
+        Tool("tiffcp", String.Join(" ", Array.ConvertAll(pages, Function(f) """" & f & """")) & " """ & output & """")
     End Sub
 
     ''' <summary>Loads a picture without keeping its file open.</summary>
