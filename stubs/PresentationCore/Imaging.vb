@@ -102,9 +102,42 @@ Namespace System.Windows.Media.Imaging
     Public Class BmpBitmapEncoder
         Inherits BitmapEncoder
 
+        ''' <summary>
+        ''' TiffDLL reads the stream back with New Bitmap(stream), and the page must keep its dpi
+        ''' there, as it does on Windows. libgdiplus reads no resolution from a BMP and writes
+        ''' none into a PNG, so the frame is written as a PNG with a pHYs chunk (pixels per
+        ''' metre) after its IHDR chunk.
+        ''' </summary>
         Protected Overrides Sub Encode(ByVal picture As Bitmap, ByVal stream As IO.Stream)
-            picture.Save(stream, ImageFormat.Bmp)
+            Using png As New IO.MemoryStream()
+                picture.Save(png, ImageFormat.Png)
+                Dim data As Byte() = png.ToArray()
+                Dim chunk As New List(Of Byte)(New Byte() {0, 0, 0, 9, AscW("p"c), AscW("H"c), AscW("Y"c), AscW("s"c)})
+                chunk.AddRange(BigEndian(CUInt(Math.Round(picture.HorizontalResolution / 0.0254))))
+                chunk.AddRange(BigEndian(CUInt(Math.Round(picture.VerticalResolution / 0.0254))))
+                chunk.Add(1)
+                chunk.AddRange(BigEndian(Crc32(chunk.GetRange(4, 13).ToArray())))
+                ' The signature (8 bytes) and IHDR (25 bytes) come first.
+                stream.Write(data, 0, 33)
+                stream.Write(chunk.ToArray(), 0, chunk.Count)
+                stream.Write(data, 33, data.Length - 33)
+            End Using
         End Sub
+
+        Private Shared Function BigEndian(ByVal value As UInteger) As Byte()
+            Return {CByte(value >> 24), CByte((value >> 16) And &HFFUI), CByte((value >> 8) And &HFFUI), CByte(value And &HFFUI)}
+        End Function
+
+        Private Shared Function Crc32(ByVal bytes As Byte()) As UInteger
+            Dim crc As UInteger = &HFFFFFFFFUI
+            For Each b As Byte In bytes
+                crc = crc Xor b
+                For k As Integer = 1 To 8
+                    crc = If((crc And 1UI) <> 0, (crc >> 1) Xor &HEDB88320UI, crc >> 1)
+                Next
+            Next
+            Return Not crc
+        End Function
     End Class
 
     ''' <summary>
