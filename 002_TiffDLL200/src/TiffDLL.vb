@@ -357,7 +357,7 @@ Public Class TiffDLL
             If init.Format.TiffCompression > 0 Or init.Format.Colordepth > 0 Then hasoptions = True
 
             Dim pages_change As Boolean = False
-            If init.Pages_change <> "" And init.Pages_change.Trim <> "" Then
+            If init.Pages_change <> "" AndAlso init.Pages_change.Trim <> "" Then
                 ' The result is not checked. If the list is rejected part-way, the pages filled in
                 ' before the bad piece stay listed and get the options.
                 createpagearray_options(init.Pages_change, info.pages)
@@ -367,7 +367,7 @@ Public Class TiffDLL
             Dim first_page As Integer = 0
             Dim last_page As Integer = info.pages - 1
             Dim multipagesetting As Boolean = False
-            If init.Pages_include <> "" And init.Pages_include.Trim <> "" Then
+            If init.Pages_include <> "" AndAlso init.Pages_include.Trim <> "" Then
                 createpagearray(init.Pages_include, info.pages)
                 multipagesetting = True
                 ' From here on, i walks positions in pagesarray, not page numbers.
