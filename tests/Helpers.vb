@@ -72,8 +72,17 @@ Public Module Program
         Return bmp
     End Function
 
+    ''' <summary>
+    ''' Saves a page, as a TIFF unless a format is given. libgdiplus writes no resolution into a
+    ''' TIFF, so tiffset adds the page's dpi.
+    ''' </summary>
     Public Sub SavePage(ByVal file As String, ByVal page As Bitmap, Optional ByVal format As ImageFormat = Nothing)
         page.Save(file, If(format, ImageFormat.Tiff))
+        If format Is Nothing Then
+            For Each tag As String In {"282 " & page.HorizontalResolution, "283 " & page.VerticalResolution, "296 2"}
+                Tool("tiffset", "-s " & tag & " """ & file & """")
+            Next
+        End If
         page.Dispose()
     End Sub
 
@@ -88,16 +97,8 @@ Public Module Program
         End Using
     End Function
 
-    ''' <summary>
-    ''' Joins single-page TIFFs into one multi-page TIFF with tiffcp. libgdiplus writes no
-    ''' resolution into a TIFF, so each page is given 100 dpi first.
-    ''' </summary>
+    ''' <summary>Joins single-page TIFFs into one multi-page TIFF with tiffcp.</summary>
     Public Sub JoinTiff(ByVal output As String, ParamArray pages As String())
-        For Each page As String In pages
-            For Each tag As String In {"282 100", "283 100", "296 2"}
-                Tool("tiffset", "-s " & tag & " """ & page & """")
-            Next
-        Next
         Tool("tiffcp", String.Join(" ", Array.ConvertAll(pages, Function(f) """" & f & """")) & " """ & output & """")
     End Sub
 
