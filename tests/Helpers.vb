@@ -61,9 +61,9 @@ Public Module Program
         End Get
     End Property
 
-    ''' <summary>A white 24-bit page with the given dpi, drawn on by draw.</summary>
-    Public Function Page(ByVal width As Integer, ByVal height As Integer, ByVal dpi As Single, Optional ByVal draw As Action(Of Graphics) = Nothing) As Bitmap
-        Dim bmp As New Bitmap(width, height, PixelFormat.Format24bppRgb)
+    ''' <summary>A white page (24-bit unless a format is given) with the given dpi, drawn on by draw.</summary>
+    Public Function Page(ByVal width As Integer, ByVal height As Integer, ByVal dpi As Single, Optional ByVal draw As Action(Of Graphics) = Nothing, Optional ByVal format As PixelFormat = PixelFormat.Format24bppRgb) As Bitmap
+        Dim bmp As New Bitmap(width, height, format)
         bmp.SetResolution(dpi, dpi)
         Using g As Graphics = Graphics.FromImage(bmp)
             g.Clear(Color.White)
@@ -134,6 +134,16 @@ Public Module Program
             Next
         Next
         Return sum / (3.0 * a.Width * a.Height)
+    End Function
+
+    ''' <summary>True when every pixel of the area is near the colour c.</summary>
+    Public Function Filled(ByVal b As Bitmap, ByVal area As Rectangle, ByVal c As Color) As Boolean
+        For y As Integer = area.Top To area.Bottom - 1
+            For x As Integer = area.Left To area.Right - 1
+                If Not Near(b.GetPixel(x, y), c) Then Return False
+            Next
+        Next
+        Return True
     End Function
 
     ''' <summary>Counts the pixels darker than mid grey in a rectangle.</summary>
