@@ -26,5 +26,10 @@ build tests/Tests.vbproj
 
 [ "${1:-}" = "--no-tests" ] && exit 0
 stubs/printer/printer.sh
-runner="$HOME/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
-xvfb-run -a mono "$runner" "$out/Tests.dll" -parallel none -noshadow
+packages_dir=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
+runner="$packages_dir/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
+status=0
+xvfb-run -a mono "$runner" "$out/Tests.dll" -parallel none -noshadow -xml "$out/results.xml" || status=$?
+counts=$(grep -o '<assembly [^>]*' "$out/results.xml" | head -1)
+echo "$(echo "$counts" | sed -n 's/.* passed="\([0-9]*\)".*/\1/p') passed, $(echo "$counts" | sed -n 's/.* failed="\([0-9]*\)".*/\1/p') failed"
+exit $status
