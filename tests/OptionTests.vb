@@ -263,6 +263,21 @@ Public Class OptionTests
     End Sub
 
     <Fact>
+    Public Sub OneBitMakesThePageBlackAndWhite()
+        Using f As New Folder()
+            SavePage(f.File("in.tif"), Page(60, 40, 100, Sub(g)
+                                                             g.Clear(Color.FromArgb(200, 200, 200))
+                                                             g.FillRectangle(New SolidBrush(Color.FromArgb(40, 40, 40)), 0, 0, 30, 40)
+                                                         End Sub))
+            Assert.Equal(0, Convert(f, "BITS=1", "in.tif", "out.png"))
+            Using b As Bitmap = Load(f.File("out.png"))
+                Assert.True(Filled(b, New Rectangle(0, 0, 30, 40), Color.Black))
+                Assert.True(Filled(b, New Rectangle(30, 0, 30, 40), Color.White))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ExistingOutputIsReplacedOnlyWithOverwrite()
         Using f As New Folder()
             SavePage(f.File("in.tif"), Page(40, 30, 100))
