@@ -27,8 +27,10 @@ extern int GdipDisposeImage(GpBitmap *image);
 #define FLOODFILLSURFACE 1
 #define SRCCOPY 0x00CC0020
 #define MAXHANDLES 64
+/* flood() never deletes its brushes; Windows allows a process 10000 GDI objects. */
+#define MAXBRUSHES 10000
 #define DCBASE 0x100
-#define BRUSHBASE 0x200
+#define BRUSHBASE 0x10000
 
 typedef struct { int used; GpBitmap *bitmap; intptr_t brush; } DC;
 typedef struct { int used; uint32_t colorref; } BRUSH;
@@ -42,7 +44,7 @@ typedef struct {
 } BITMAPINFO;
 
 static DC dcs[MAXHANDLES];
-static BRUSH brushes[MAXHANDLES];
+static BRUSH brushes[MAXBRUSHES];
 static DIB dibs[MAXHANDLES];
 
 static DC *dc_of(intptr_t h) {
@@ -52,7 +54,7 @@ static DC *dc_of(intptr_t h) {
 
 static BRUSH *brush_of(intptr_t h) {
     intptr_t i = h - BRUSHBASE;
-    return (i >= 0 && i < MAXHANDLES && brushes[i].used) ? &brushes[i] : NULL;
+    return (i >= 0 && i < MAXBRUSHES && brushes[i].used) ? &brushes[i] : NULL;
 }
 
 static DIB *dib_of(GpBitmap *bitmap) {
@@ -92,7 +94,7 @@ intptr_t CreateCompatibleDC(intptr_t hdc) { return new_dc(); }
 int DeleteDC(intptr_t hdc) { return ReleaseDC(0, hdc); }
 
 intptr_t CreateSolidBrush(uint32_t colorref) {
-    for (int i = 0; i < MAXHANDLES; i++)
+    for (int i = 0; i < MAXBRUSHES; i++)
         if (!brushes[i].used) {
             brushes[i].used = 1;
             brushes[i].colorref = colorref;
@@ -175,10 +177,10 @@ int ExtFloodFill(int hdc, int x, int y, uint32_t colorref, int type) {
 intptr_t CreateDIBSection(intptr_t hdc, const BITMAPINFO *bmi, uint32_t usage, void **bits, intptr_t section, uint32_t offset) {
     int w = bmi->biWidth, h = abs(bmi->biHeight), stride = (w + 3) & ~3;
     uint32_t count = bmi->biClrUsed ? bmi->biClrUsed : 256;
+    if (bmi->biBitCount != 8 || w <= 0 || h <= 0 || count > 256) return 0;
     for (int i = 0; i < MAXHANDLES; i++) {
         DIB *dib = &dibs[i];
         if (dib->bitmap) continue;
-        if (bmi->biBitCount != 8 || w <= 0 || h <= 0 || count > 256) return 0;
         dib->bits = calloc((size_t)stride * h, 1);
         if (!dib->bits) return 0;
         if (GdipCreateBitmapFromScan0(w, h, stride, PixelFormat8bppIndexed, dib->bits, &dib->bitmap) != 0) {
