@@ -154,15 +154,24 @@ Namespace System.Windows.Media.Imaging
                 picture.Save(stream, ImageFormat.Tiff)
                 Return
             End If
-            Using mono As New Bitmap(picture.Width, picture.Height, PixelFormat.Format24bppRgb)
+            Using mono As New Bitmap(picture)
                 mono.SetResolution(picture.HorizontalResolution, picture.VerticalResolution)
-                For y As Integer = 0 To picture.Height - 1
-                    For x As Integer = 0 To picture.Width - 1
-                        Dim c As Color = picture.GetPixel(x, y)
-                        Dim luminance As Integer = (c.R * 299 + c.G * 587 + c.B * 114) \ 1000
-                        mono.SetPixel(x, y, If(luminance < 128, Color.Black, Color.White))
+                Dim area As New Rectangle(0, 0, mono.Width, mono.Height)
+                Dim data As BitmapData = mono.LockBits(area, ImageLockMode.ReadWrite, PixelFormat.Format24bppRgb)
+                Dim row(data.Stride - 1) As Byte
+                For y As Integer = 0 To mono.Height - 1
+                    Dim line As IntPtr = IntPtr.Add(data.Scan0, y * data.Stride)
+                    Runtime.InteropServices.Marshal.Copy(line, row, 0, row.Length)
+                    For x As Integer = 0 To mono.Width * 3 - 1 Step 3
+                        Dim luminance As Integer = (row(x + 2) * 299 + row(x + 1) * 587 + row(x) * 114) \ 1000
+                        Dim level As Byte = If(luminance < 128, CByte(0), CByte(255))
+                        row(x) = level
+                        row(x + 1) = level
+                        row(x + 2) = level
                     Next
+                    Runtime.InteropServices.Marshal.Copy(row, 0, line, row.Length)
                 Next
+                mono.UnlockBits(data)
                 mono.Save(stream, ImageFormat.Tiff)
             End Using
         End Sub
