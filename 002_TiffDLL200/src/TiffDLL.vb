@@ -3586,7 +3586,7 @@ Public Class TiffDLL
                     'termed ptc here for purposes of this
                     'code sample.
                     Dim ptc As Integer = (y * srcData.Stride) + (x * 1)
-                    c1 = Color.FromArgb(System.Runtime.InteropServices.Marshal.ReadInt16(srcData.Scan0, ptc + 0))
+                    c1 = bmpRead.Palette.Entries(System.Runtime.InteropServices.Marshal.ReadByte(srcData.Scan0, ptc))
                     L = c1.GetBrightness()
                     If L < 0.5 Then
                         SetIndexedPixel(x, y, destData, True)
