@@ -283,10 +283,11 @@ Public Class OptionTests
             ' A folder in the place of checksyscompatibility's test TIFF makes that save fail, so
             ' BITS=1 takes the pre-Win7 conversion.
             Directory.CreateDirectory(f.File("config\compatibilitytest.tif"))
-            SavePage(f.File("in.tif"), Page(64, 40, 100, Sub(g) g.FillEllipse(Brushes.Green, 4, 4, 32, 32)))
+            ' 97 pixels wide: the last byte of each row holds a single pixel.
+            SavePage(f.File("in.tif"), Page(97, 40, 100, Sub(g) g.FillEllipse(Brushes.Green, 4, 4, 32, 32)))
             Assert.Equal(0, Convert(f, "BITS=1", "in.tif", "out.png"))
             Using b As Bitmap = Load(f.File("out.png"))
-                Assert.True(Filled(b, New Rectangle(40, 0, 24, 40), Color.White))
+                Assert.True(Filled(b, New Rectangle(40, 0, 57, 40), Color.White))
                 Assert.True(Filled(b, New Rectangle(12, 12, 16, 16), Color.Black))
             End Using
         End Using

@@ -3596,7 +3596,7 @@ Public Class TiffDLL
             Next
             bmpRead.UnlockBits(srcData)
             For k As Integer = 0 To img.Height - 1
-                For j As Integer = 0 To CInt(img.Width / 8 - 1)
+                For j As Integer = 0 To (img.Width + 7) \ 8 - 1
                     Dim ptc As Integer = (k * destData.Stride) + (j)
                     bytes = System.Runtime.InteropServices.Marshal.ReadByte(destData.Scan0, ptc)
                     bytes = 255 - bytes
