@@ -29,10 +29,7 @@ Public Class Folder
     ''' </summary>
     Public Function Cmd(ByVal command As String) As Integer
         Do
-            Dim info As New ProcessStartInfo("mono", """" & Path.Combine(Program.OutDir, "Cmd200.exe") & """ """ & command & """")
-            info.UseShellExecute = False
-            info.EnvironmentVariables("XDG_CONFIG_HOME") = Path.Combine(Root, "config")
-            Using p As Process = Process.Start(info)
+            Using p As Process = Process.Start(StartInfo(command, ""))
                 If Not p.WaitForExit(180000) Then
                     p.Kill()
                     Throw New TimeoutException("Cmd200 did not end: " & command)
@@ -44,6 +41,27 @@ Public Class Folder
                 Next
             End Using
         Loop
+    End Function
+
+    ''' <summary>
+    ''' How many times a run of Cmd200 shows its closing window, counted in Mono's trace of
+    ''' Form1_Load.
+    ''' </summary>
+    Public Function ClosingWindows(ByVal command As String) As Integer
+        Dim info As ProcessStartInfo = StartInfo(command, "--trace=M:Cmd200.Form1:Form1_Load ")
+        info.RedirectStandardOutput = True
+        Using p As Process = Process.Start(info)
+            Dim trace As String = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Return Text.RegularExpressions.Regex.Matches(trace, "ENTER: Cmd200\.Form1:Form1_Load").Count
+        End Using
+    End Function
+
+    Private Function StartInfo(ByVal command As String, ByVal monoOptions As String) As ProcessStartInfo
+        Dim info As New ProcessStartInfo("mono", monoOptions & """" & Path.Combine(Program.OutDir, "Cmd200.exe") & """ """ & command & """")
+        info.UseShellExecute = False
+        info.EnvironmentVariables("XDG_CONFIG_HOME") = Path.Combine(Root, "config")
+        Return info
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -34,6 +34,8 @@ Public Class OutputNameTests
         Using f As New Folder()
             Dim command As String = "ERR=OFF|FILE=" & f.File("missing.tif") & ";" & f.File("out.png")
             Assert.Equal(255, f.Cmd(command))
+            ' The closing window is shown once, after a failed job too.
+            Assert.Equal(1, f.ClosingWindows(command))
             Dim log As String = IO.File.ReadAllText(f.ErrorLog)
             Assert.Contains("missing.tif", log)
             Assert.Equal(255, f.Cmd("LOGOFF=1|" & command))

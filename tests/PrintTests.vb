@@ -46,6 +46,8 @@ Public Class PrintTests
                 Assert.Equal(Color.Red.ToArgb(), Ink(printed(1)))
                 Assert.Equal(job(1) = "1", printed(0).Width > printed(0).Height)
             Next
+            ' A page below 1 makes the list invalid: nothing is printed.
+            Assert.Equal(1002 And 255, f.Cmd("ERR=OFF|PRINT=" & f.File("two.tif") & ";1,0;" & Queue & ";0;0"))
         End Using
     End Sub
 End Class

@@ -34,7 +34,6 @@ Module ModuleStart
             commands = commands.Trim
             If commands <> "" Then
                 run(commands)
-                closingprogram()
             Else
                 End
             End If
@@ -45,8 +44,8 @@ Module ModuleStart
 
     ''' <summary>
     ''' Parses "TAG=value" commands separated by "|", fills the tiff settings, then runs either a
-    ''' merge or the normal batch job. Syntax errors set excode and errstring, show the closing
-    ''' window and return -1.
+    ''' merge or the normal batch job and returns its code. Every path shows the closing window
+    ''' once. Syntax errors set excode and errstring and return -1.
     ''' </summary>
     Public Function run(ByVal cmd As String) As Integer
         Dim tiff As New TiffDLL()
@@ -141,7 +140,7 @@ Module ModuleStart
                             merging = True
 
                         Case "MERGEFOLDER="
-                            commandline(pr) &= ";;)"
+                            commandline(pr) &= ";;"
                             cc = commandline(pr).Split(";")
                             tiff.op.Merge.Directory_in = cc(0)
                             tiff.op.Merge.Directory_Filter = cc(1)
@@ -478,7 +477,12 @@ Module ModuleStart
                             nrpages = printimage.GetFrameCount(oFDimension)
                             ' With no page list given, all pages are printed, for example "1-12".
                             If cc(1).Trim = "" Then cc(1) = "1-" & nrpages
-                            createpagearray(cc(1), nrpages)
+                            If Not createpagearray(cc(1), nrpages) Then
+                                excode = 1002
+                                If tiff.init.ErrorMessage_off = False Then errstring = "Syntax error: Invalid page list"
+                                closingprogram()
+                                Return -1
+                            End If
                             If cc(2).Trim <> "" Then
                                 Form1.PrintDocument1.PrinterSettings.PrinterName = cc(2)
                             End If
@@ -490,7 +494,7 @@ Module ModuleStart
                                 Form1.PrintDocument1.DefaultPageSettings.Landscape = False
                             End If
                             If cc(4).Trim = "1" Then
-                                Form1.PrintDocument1.PrinterSettings.Duplex = Printing.Duplex.Default
+                                Form1.PrintDocument1.PrinterSettings.Duplex = Printing.Duplex.Vertical
                             ElseIf cc(4).Trim = "0" Then
                                 Form1.PrintDocument1.PrinterSettings.Duplex = Printing.Duplex.Simplex
                             End If
@@ -548,10 +552,9 @@ Module ModuleStart
         End If
         If retval <> 0 Then
             excode = retval
-            closingprogram()
         End If
         closingprogram()
-        Return 0
+        Return retval
     End Function
 
 
