@@ -386,6 +386,11 @@ Public Class OptionTests
                 Assert.Equal(-71 And 255, f.Cmd("ERR=OFF|" & command))
                 Assert.Contains("Error: " & cases(command), IO.File.ReadAllLines(f.ErrorLog).Last())
             Next
+            ' BITS=24 redraws a 32-bit page at its own dpi; libgdiplus then stops at the flush.
+            Directory.CreateDirectory(f.File("argb"))
+            SavePage(Path.Combine(f.File("argb"), "a.tif"), Page(40, 30, 100, Nothing, PixelFormat.Format32bppArgb), ImageFormat.Png)
+            Assert.Equal(-71 And 255, f.Cmd("ERR=OFF|BITS=24|MERGEFOLDER=" & f.File("argb") & ";*.tif;" & f.File("m.tif")))
+            Assert.DoesNotContain("conversion to 24-bit", IO.File.ReadAllText(f.ErrorLog))
         End Using
     End Sub
 End Class

@@ -26,6 +26,13 @@ Public Class OutputNameTests
             Assert.Equal(0, f.Cmd("ERR=OFF|FILE=" & f.File("multi.tif") & ";" & Path.Combine(outdir, "page.png") & ";2"))
             Assert.Equal(Color.Blue.ToArgb(), Colour(Path.Combine(outdir, "page.png")).ToArgb())
             Assert.Equal(3, Directory.GetFiles(outdir).Length)
+
+            ' One page with an option is still written as a PNG, not as a multi-page TIFF.
+            Assert.Equal(0, f.Cmd("ERR=OFF|INVERT=1|FILE=" & f.File("multi.tif") & ";" & f.File("inverted.png") & ";2"))
+            Using b As New Bitmap(f.File("inverted.png"))
+                Assert.Equal(ImageFormat.Png.Guid, b.RawFormat.Guid)
+                Assert.Equal(Color.Yellow.ToArgb(), b.GetPixel(20, 15).ToArgb())
+            End Using
         End Using
     End Sub
 

@@ -153,7 +153,7 @@ Public Class TiffDLL
 
     ''' <summary>
     ''' Converts init.File_in into init.File_out and applies the op options. Returns 0, including in
-    ''' demo mode, or a negative code: -1 missing input or output, -2 serial spec, -4
+    ''' demo mode, or a negative code: -1 missing input or output, -2 serial spec, -3 page list, -4
     ''' extension/format clash, -5 page open, -6 temp name taken, -7 unreadable input or overwrite
     ''' refused, -8 PDF, -9 log path, -10 read-only input, -11 page conversion, -19 insert image,
     ''' -21 to -39 the failing option, -51/-52 save, -99 anything else with the stage letter in mt.
@@ -358,9 +358,10 @@ Public Class TiffDLL
 
             Dim pages_change As Boolean = False
             If init.Pages_change <> "" AndAlso init.Pages_change.Trim <> "" Then
-                ' The result is not checked. If the list is rejected part-way, the pages filled in
-                ' before the bad piece stay listed and get the options.
-                createpagearray_options(init.Pages_change, info.pages)
+                If Not createpagearray_options(init.Pages_change, info.pages) Then
+                    errorhandling("Incorrect page specification (3)")
+                    Return -3
+                End If
                 pages_change = True
             End If
             mt = "E"
@@ -368,7 +369,10 @@ Public Class TiffDLL
             Dim last_page As Integer = info.pages - 1
             Dim multipagesetting As Boolean = False
             If init.Pages_include <> "" AndAlso init.Pages_include.Trim <> "" Then
-                createpagearray(init.Pages_include, info.pages)
+                If Not createpagearray(init.Pages_include, info.pages) Then
+                    errorhandling("Incorrect page specification (3)")
+                    Return -3
+                End If
                 multipagesetting = True
                 ' From here on, i walks positions in pagesarray, not page numbers.
                 last_page = pagesarray.GetUpperBound(0)
@@ -570,6 +574,10 @@ Public Class TiffDLL
                             End If
                         End If
                     End If
+                    If Not img Is Nothing Then
+                        img.Dispose()
+                        img = Nothing
+                    End If
                     Try
                         If TiffdecoderON Then
                             ' The WPF frame is re-encoded to BMP in memory and loaded into a GDI+
@@ -752,6 +760,14 @@ Public Class TiffDLL
                 icounter += 1
                 currentpage = pg + 1
 
+                If Not g Is Nothing Then
+                    g.Dispose()
+                    g = Nothing
+                End If
+                If Not img Is Nothing Then
+                    img.Dispose()
+                    img = Nothing
+                End If
                 Try
                     ' If WPF cannot decode one page, that page falls back to the GDI+ frame
                     ' instead of failing the run.
@@ -977,9 +993,9 @@ Public Class TiffDLL
 
                     End If
                 End If
-                ' A single-page source or serial naming writes each page to its own file.
-                ' Otherwise all pages are appended to one multi-page TIFF.
-                If info.pages = 1 Or serialrequired Then
+                ' A single-page source, serial naming or a format other than TIF writes each page
+                ' to its own file. Otherwise all pages are appended to one multi-page TIFF.
+                If info.pages = 1 Or serialrequired Or Not outformat = "TIF" Then
                     multifn = savesingle(save_filename, outformat)
                 Else
                     If info.pages > 1 Then
@@ -1211,7 +1227,7 @@ Public Class TiffDLL
                         i += 1
 
                         Try
-                            If imgx Is Nothing Then
+                            If Not imgx Is Nothing Then
                                 imgx.Dispose()
                                 imgx = Nothing
                             End If
@@ -1219,7 +1235,7 @@ Public Class TiffDLL
 
                         End Try
                         Try
-                            If img Is Nothing Then
+                            If Not img Is Nothing Then
                                 img.Dispose()
                                 img = Nothing
                             End If
@@ -1239,7 +1255,8 @@ Public Class TiffDLL
                             Return -71
                         End Try
 
-                        If syscompatible And info.pages > 1 Then
+                        TiffdecoderON = False
+                        If syscompatible And pages > 1 Then
                             Try
                                 bitmapStream = New FileStream(tempsourcefile2, FileMode.Open)
                                 Dim createOptions As BitmapCreateOptions = BitmapCreateOptions.None
@@ -1288,6 +1305,8 @@ Public Class TiffDLL
                             End If
                             'all these conditions run inside savemultipageTiff
                             bits = System.Drawing.Image.GetPixelFormatSize(img.PixelFormat)
+                            xres = img.HorizontalResolution
+                            yres = img.VerticalResolution
                             ' minbits equals the page's own depth, so merged pages are never
                             ' promoted for options. The init.Format depth and compression still
                             ' apply to every page.
@@ -2749,6 +2768,8 @@ Public Class TiffDLL
             Dim g1 As Drawing.Graphics = Drawing.Graphics.FromImage(bmp)
             g1.Clear(Drawing.Color.White)
             g1.DrawImage(img, New Rectangle(0, 0, wnew, hnew), New Rectangle(0, 0, imgwidth, imgheight), GraphicsUnit.Pixel)
+            If Not g Is Nothing Then g.Dispose()
+            img.Dispose()
             img = bmp.Clone
             bmp.Dispose()
             bmp = Nothing
@@ -2851,6 +2872,8 @@ Public Class TiffDLL
             End Select
 
             g2.DrawImage(img, New Rectangle(x, y, imgwidth, imgheight), New Rectangle(0, 0, imgwidth, imgheight), GraphicsUnit.Pixel)
+            If Not g Is Nothing Then g.Dispose()
+            img.Dispose()
             img = bmp.Clone
             bmp.Dispose()
             bmp = Nothing
@@ -3007,6 +3030,8 @@ Public Class TiffDLL
             g2.Clear(Drawing.Color.White)
             g2.DrawImage(img, New Rectangle(0, 0, w, h), New Rectangle(mx, ypos, w, h), GraphicsUnit.Pixel)
             bmp.SetResolution(xres, yres)
+            If Not g Is Nothing Then g.Dispose()
+            img.Dispose()
             img = bmp.Clone
             bmp.Dispose()
             bmp = Nothing
@@ -3040,6 +3065,8 @@ Public Class TiffDLL
             g2.Clear(Drawing.Color.White)
             g2.DrawImage(img, New Rectangle(mx, ypos, img.Width, img.Height), New Rectangle(0, 0, img.Width, img.Height), GraphicsUnit.Pixel)
             bmp.SetResolution(xres, yres)
+            If Not g Is Nothing Then g.Dispose()
+            img.Dispose()
             img = bmp.Clone
             bmp.Dispose()
             bmp = Nothing
@@ -3081,6 +3108,8 @@ Public Class TiffDLL
             g2.Clear(Drawing.Color.White)
             g2.DrawImage(img, New Rectangle(l, t, (img.Width - l - r), (img.Height - t - b)), New Rectangle(l, t, (img.Width - l - r), (img.Height - t - b)), GraphicsUnit.Pixel)
             bmp.SetResolution(xres, yres)
+            If Not g Is Nothing Then g.Dispose()
+            img.Dispose()
             img = bmp.Clone
             bmp.Dispose()
             bmp = Nothing
@@ -3275,6 +3304,8 @@ Public Class TiffDLL
                 ' colour bounds the fill.
                 okflood = ExtFloodFill(mdc, x1, y1, kvclr, 1)
                 retval = ReleaseDC(0, hdc)
+                SelectObject(mdc, previousbr)
+                DeleteObject(hbr)
                 DeleteDC(mdc)
                 bmp = Bitmap.FromHbitmap(hbmp)
                 retval = DeleteObject(hbmp)
@@ -3306,6 +3337,8 @@ Public Class TiffDLL
                 kvclr2 = ColorTranslator.ToWin32(clrpx2)
                 okflood2 = ExtFloodFill(mdc2, x2, y2, kvclr2, 1)
                 retval2 = ReleaseDC(0, hdc2)
+                SelectObject(mdc2, previousbr2)
+                DeleteObject(hbr2)
                 DeleteDC(mdc2)
                 bmp = Bitmap.FromHbitmap(hbmp2)
                 retval2 = DeleteObject(hbmp2)
@@ -3337,6 +3370,8 @@ Public Class TiffDLL
                 kvclr3 = ColorTranslator.ToWin32(clrpx3)
                 okflood3 = ExtFloodFill(mdc3, x3, y3, kvclr3, 1)
                 retval3 = ReleaseDC(0, hdc3)
+                SelectObject(mdc3, previousbr3)
+                DeleteObject(hbr3)
                 DeleteDC(mdc3)
                 bmp = Bitmap.FromHbitmap(hbmp3)
                 retval3 = DeleteObject(hbmp3)
@@ -3368,6 +3403,8 @@ Public Class TiffDLL
                 kvclr4 = ColorTranslator.ToWin32(clrpx4)
                 okflood4 = ExtFloodFill(mdc4, x4, y4, kvclr4, 1)
                 retval4 = ReleaseDC(0, hdc4)
+                SelectObject(mdc4, previousbr4)
+                DeleteObject(hbr4)
                 DeleteDC(mdc4)
                 bmp = Bitmap.FromHbitmap(hbmp4)
                 retval4 = DeleteObject(hbmp4)
@@ -3416,9 +3453,9 @@ Public Class TiffDLL
     End Sub
     ''' <summary>
     ''' Runs on success as well as on failure: an empty err only clears info.lasterror. Every call
-    ''' disposes imgx, img, bmpmultipage and g and deletes both temp copies, so callers may call it
-    ''' only after the last use of those objects. A non-empty err always returns True after showing
-    ''' and logging the message.
+    ''' disposes imgx, img, bmpmultipage, g, bmp_insert and bitmapStream and deletes both temp
+    ''' copies, so callers may call it only after the last use of those objects. A non-empty err
+    ''' always returns True after showing and logging the message.
     ''' </summary>
     Private Function errorhandling(ByVal err As String) As Boolean
 
@@ -3437,6 +3474,14 @@ Public Class TiffDLL
         If Not g Is Nothing Then
             g.Dispose()
             g = Nothing
+        End If
+        If Not bmp_insert Is Nothing Then
+            bmp_insert.Dispose()
+            bmp_insert = Nothing
+        End If
+        If Not bitmapStream Is Nothing Then
+            bitmapStream.Dispose()
+            bitmapStream = Nothing
         End If
         'Try to delete the temp source file
         Try

@@ -27,7 +27,7 @@ extern int GdipDisposeImage(GpBitmap *image);
 #define FLOODFILLSURFACE 1
 #define SRCCOPY 0x00CC0020
 #define MAXHANDLES 64
-/* flood() never deletes its brushes; Windows allows a process 10000 GDI objects. */
+/* Windows allows a process 10000 GDI objects. */
 #define MAXBRUSHES 10000
 #define DCBASE 0x100
 #define BRUSHBASE 0x10000
