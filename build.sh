@@ -16,12 +16,12 @@ fi
 out="$PWD/out"
 mkdir -p "$out"
 build() { dotnet build "$1" -c Release -o "$out" -nologo -v quiet; }
-build 001_Cmd200/src/Cmd200.vbproj
+build Cmd200/src/Cmd200.vbproj
 build example/Example.vbproj
 build stubs/PresentationCore/PresentationCore.vbproj
 build stubs/PresentationFramework/PresentationFramework.vbproj
 gcc -O2 -Wall -shared -fPIC -o "$out/libgdistub.so" stubs/gdi32/gdi32.c -L/usr/lib -lgdiplus
-cp 002_TiffDLL200/src/TiffDLL200.dll.config "$out/"
+cp TiffDLL200/src/TiffDLL200.dll.config "$out/"
 build tests/Tests.vbproj
 
 [ "${1:-}" = "--no-tests" ] && exit 0
