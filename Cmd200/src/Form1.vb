@@ -27,7 +27,7 @@ Public Class Form1
     End Sub
 
     Private Sub PrintDocument1_PrintPage(ByVal sender As Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs) Handles PrintDocument1.PrintPage
-        Dim pagehr, pagevr, pagescalefactor, imagewidth, imagewidthdp, imageheight, imageheightdp, rectscalefactor As Single
+        Dim pagehr, pagevr, pagescalefactor, paperwidth, imagewidthdp, paperheight, imageheightdp, rectscalefactor As Single
         Dim rect As RectangleF
         ' A value of -1 means no page is chosen yet, so printing starts at the first listed page.
         If selectedpage = -1 Then
@@ -38,8 +38,8 @@ Public Class Form1
         pagehr = printimage.HorizontalResolution
         pagevr = printimage.VerticalResolution
         pagescalefactor = pagehr / pagevr
-        imagewidth = PrintDocument1.DefaultPageSettings.PaperSize.Width
-        imageheight = PrintDocument1.DefaultPageSettings.PaperSize.Height
+        paperwidth = PrintDocument1.DefaultPageSettings.PaperSize.Width
+        paperheight = PrintDocument1.DefaultPageSettings.PaperSize.Height
 
         imagewidthdp = printimage.Width
         ' Scales height by horizontal/vertical resolution so pages with non-square pixels keep
@@ -48,9 +48,9 @@ Public Class Form1
 
         rectscalefactor = 1
 
-        If imagewidthdp > imagewidth Or imageheightdp > imageheight Then
-            Dim scalefactorwidth As Single = imagewidth / imagewidthdp
-            Dim scalefactorheight As Single = imageheight / imageheightdp
+        If imagewidthdp > paperwidth Or imageheightdp > paperheight Then
+            Dim scalefactorwidth As Single = paperwidth / imagewidthdp
+            Dim scalefactorheight As Single = paperheight / imageheightdp
 
             ' Uses the smaller factor so both width and height fit on the paper.
             If scalefactorwidth > scalefactorheight Then
@@ -63,9 +63,7 @@ Public Class Form1
 
         End If
 
-        Dim drawrect As New Rectangle(0, 0, imagewidthdp * rectscalefactor, imageheightdp * rectscalefactor)
-
-        rect = drawrect
+        rect = New Rectangle(0, 0, imagewidthdp * rectscalefactor, imageheightdp * rectscalefactor)
 
         e.Graphics.DrawImage(printimage, rect)
 

@@ -57,8 +57,8 @@ Module ModuleStart
         Dim pr As Integer 'pos command string
         Dim pat As Integer ' position tag in command string
         Dim s As String ' help variable
-        Dim s0 As String 'help var
-        Dim cmdtrue As String ' full function name equal =
+        Dim lastfolder As String ' folder of the last full path in a file list
+        Dim formatname As String
         Dim licensestring As String
 
 
@@ -111,18 +111,19 @@ Module ModuleStart
                             cc = commandline(pr).Split(";")
                             tiff.op.Merge.File_out = cc(0)
                             s = ""
-                            s0 = ""
+                            lastfolder = ""
                             Dim mf As Integer = 0
                             For Each s In cc(1).Split(",")
                                 If s.Trim <> "" Then
                                     ' A name that is not rooted takes the folder of the last
                                     ' full path seen. For "/in/a.tif,b.tif" (on Windows
                                     ' "C:\in\a.tif,b.tif"), b.tif becomes "/in/b.tif". Until a
-                                    ' full path appears s0 is empty, so a bare name becomes "/name".
+                                    ' full path appears lastfolder is empty, so a bare name
+                                    ' becomes "/name".
                                     If System.IO.Path.IsPathRooted(s) Then
-                                        s0 = System.IO.Path.GetDirectoryName(s)
+                                        lastfolder = System.IO.Path.GetDirectoryName(s)
                                     Else
-                                        s = s0 & System.IO.Path.DirectorySeparatorChar & s
+                                        s = lastfolder & System.IO.Path.DirectorySeparatorChar & s
                                     End If
                                 End If
                                 tiff.Mergefiles(mf) = s
@@ -350,8 +351,8 @@ Module ModuleStart
                             If Val(commandline(pr)) > 0 Then tiff.init.Format.TiffCompression = CInt(Val(commandline(pr)))
                         Case "FORMAT="
                             If commandline(pr).Trim <> "" Then
-                                cmdtrue = commandline(pr).Trim.ToUpper
-                                Select Case cmdtrue
+                                formatname = commandline(pr).Trim.ToUpper
+                                Select Case formatname
                                     Case "BMP"
                                         tiff.init.Format.Graphicsformat = GraphicsFormat.BMP
                                     Case "GIF"
@@ -387,12 +388,9 @@ Module ModuleStart
                             commandline(pr) &= ";;;"
                             cc = commandline(pr).Split(";")
                             tiff.op.Watermark.Text = cc(0)
-                            Dim s1 As String = cc(1)
-                            Dim s2 As String = cc(2)
-                            Dim s3 As String = cc(3)
                             ' The three digit fields are packed into one number. For "DRAFT;1;2;0"
                             ' the type is 1*100 + 2*10 + 0 = 120.
-                            tiff.op.Watermark.Type = CInt(Val(s1) * 100 + Val(s2) * 10 + Val(s3))
+                            tiff.op.Watermark.Type = CInt(Val(cc(1)) * 100 + Val(cc(2)) * 10 + Val(cc(3)))
                         Case "IMAGE="
                             commandline(pr) &= ";;;;;;)"
                             cc = commandline(pr).Split(";")
@@ -469,11 +467,9 @@ Module ModuleStart
                             ' A missing or unreadable image makes the Bitmap constructor throw,
                             ' which is reported as error 1005.
                             printimage = New Bitmap(cc(0))
-                            Dim objGuid As System.Guid
                             ' The frame count is taken from the first frame dimension; for a
                             ' multi-page TIFF this is its page count.
-                            objGuid = printimage.FrameDimensionsList(0)
-                            oFDimension = New FrameDimension(objGuid)
+                            oFDimension = New FrameDimension(printimage.FrameDimensionsList(0))
                             nrpages = printimage.GetFrameCount(oFDimension)
                             ' With no page list given, all pages are printed, for example "1-12".
                             If cc(1).Trim = "" Then cc(1) = "1-" & nrpages
