@@ -12,8 +12,8 @@ Imports System.Windows.Media.Imaging
 ''' </summary>
 Public Class TiffDLL
     Private oFDimension As FrameDimension
-    Private codex_info As ImageCodecInfo
-    Private codexinfo As ImageCodecInfo
+    Private codec_info As ImageCodecInfo
+    Private codecinfo As ImageCodecInfo
     ''' <summary>
     ''' These encoder settings are rebuilt before each save loop and reused for every page.
     ''' </summary>
@@ -156,18 +156,18 @@ Public Class TiffDLL
     ''' demo mode, or a negative code: -1 missing input or output, -2 serial spec, -3 page list, -4
     ''' extension/format clash, -5 page open, -6 temp name taken, -7 unreadable input or overwrite
     ''' refused, -8 PDF, -9 log path, -10 read-only input, -11 page conversion, -19 insert image,
-    ''' -21 to -39 the failing option, -51/-52 save, -99 anything else with the stage letter in mt.
+    ''' -21 to -39 the failing option, -51/-52 save, -99 anything else with the stage letter in stage.
     ''' The message is left in info.lasterror.
     ''' </summary>
     Public Function run() As Integer
-        Dim mt As String = "A"
+        Dim stage As String = "A"
         errordetail = ""
-        Dim keeptempfile As Boolean = True
-        Dim save_overwrite As Boolean = False
+        Dim sweeptempfolder As Boolean = True
+        Dim overwritechecked As Boolean = False
         Dim pg As Integer = 0
-        Dim multifn As Boolean = False
+        Dim saved As Boolean = False
         Dim saveFirstTime As Boolean = False
-        Dim savemulti As Boolean = False
+        Dim savelast As Boolean = False
         Dim k As Long
         currentpage = 0
         Try
@@ -211,27 +211,27 @@ Public Class TiffDLL
                 Return -10
             End If
             'Get a unique filename for the temporary file that holds the converted bitmap
-            Dim p As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\ZalroLin\TiffDLL200"
+            Dim tempfolder As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\ZalroLin\TiffDLL200"
             Try
                 ' A null TemporaryFileFolder throws on Length and keeps the AppData default.
                 ' Values of two characters or fewer are also ignored.
-                If init.TemporaryFileFolder.Length > 2 Then p = init.TemporaryFileFolder
+                If init.TemporaryFileFolder.Length > 2 Then tempfolder = init.TemporaryFileFolder
             Catch ex As Exception
 
             End Try
-            If Not System.IO.Directory.Exists(p) Then System.IO.Directory.CreateDirectory(p)
+            If Not System.IO.Directory.Exists(tempfolder) Then System.IO.Directory.CreateDirectory(tempfolder)
             ' The tick count makes the name unique per call. If A already exists, the name is
             ' rebuilt once after 100 ms, and the checks below return -6 if it is still taken.
             Dim filetime As String = Now.Ticks.ToString
-            tempsourcefile = p & "\A" & filetime & ".tif"
-            tempsourcefile2 = p & "\B" & filetime & ".tif"
+            tempsourcefile = tempfolder & "\A" & filetime & ".tif"
+            tempsourcefile2 = tempfolder & "\B" & filetime & ".tif"
             If System.IO.File.Exists(tempsourcefile) Then
                 Thread.Sleep(100)
                 filetime = Now.Ticks.ToString
-                tempsourcefile = p & "\A" & filetime & ".tif"
-                tempsourcefile2 = p & "\B" & filetime & ".tif"
+                tempsourcefile = tempfolder & "\A" & filetime & ".tif"
+                tempsourcefile2 = tempfolder & "\B" & filetime & ".tif"
             End If
-            mt = "B"
+            stage = "B"
             ' The temp copies take the input's extension, so both decoders see the same file type
             ' as the original.
             tempsourcefile = System.IO.Path.ChangeExtension(tempsourcefile, System.IO.Path.GetExtension(init.File_in))
@@ -244,7 +244,7 @@ Public Class TiffDLL
                 img.Dispose()
                 img = Nothing
             End If
-            mt = "C"
+            stage = "C"
             If System.IO.File.Exists(tempsourcefile) Then
                 errordetail = tempsourcefile & "temp file already exists"
                 errorhandling("Temp source file (6) ")
@@ -256,7 +256,7 @@ Public Class TiffDLL
                 Return -6
             End If
 
-            ' Must run before any choice that reads syscompatible, codexinfo or eps.
+            ' Must run before any choice that reads syscompatible, codecinfo or eps.
             checksyscompatibility()
 
             ' Test switch: forces the pre-Win7 code paths on any system.
@@ -343,7 +343,7 @@ Public Class TiffDLL
                     Return -4
                 End If
             End If
-            mt = "D"
+            stage = "D"
             hasoptions = False
             ' Resets every option flag and sets hasoptions. A non-empty result means the insert
             ' image is missing, unreadable or unsupported.
@@ -364,7 +364,7 @@ Public Class TiffDLL
                 End If
                 pages_change = True
             End If
-            mt = "E"
+            stage = "E"
             Dim first_page As Integer = 0
             Dim last_page As Integer = info.pages - 1
             Dim multipagesetting As Boolean = False
@@ -378,7 +378,7 @@ Public Class TiffDLL
                 last_page = pagesarray.GetUpperBound(0)
             End If
             Dim page_count As Integer = last_page - first_page + 1
-            mt = "F"
+            stage = "F"
             Dim serialrequired As Boolean = False
             Dim newsuffix As String = ""
             If init.SerialSuffix <> "" Then
@@ -431,7 +431,7 @@ Public Class TiffDLL
                 End If
 
             End If
-            mt = "G"
+            stage = "G"
 
             Dim save_filename_original As String
             Dim save_filename As String
@@ -481,7 +481,7 @@ Public Class TiffDLL
                     End If
                 End If
             End If
-            mt = "H"
+            stage = "H"
 
             'No options set
             'Start no-options set
@@ -497,11 +497,11 @@ Public Class TiffDLL
                         Case "GIF"
                             imgx.Save(save_filename, ImageFormat.Gif)
                         Case "JPG"
-                            Dim jgpquality As Integer
-                            jgpquality = init.Format.JPEGQuality
+                            Dim jpegquality As Integer
+                            jpegquality = init.Format.JPEGQuality
                             ' A quality of 0 means 70. The JPEG quality parameter runs from 0 to
                             ' 100.
-                            If jgpquality = 0 Then jgpquality = 70
+                            If jpegquality = 0 Then jpegquality = 70
                             Try
                                 Dim ImgCodecInfo As ImageCodecInfo = Nothing
                                 Dim j As Integer
@@ -515,7 +515,7 @@ Public Class TiffDLL
                                 Next
                                 Dim M_enc As System.Drawing.Imaging.Encoder = System.Drawing.Imaging.Encoder.Quality
                                 Dim M_params As New EncoderParameters(1)
-                                Dim M_param As New EncoderParameter(M_enc, CType(jgpquality, Int64))
+                                Dim M_param As New EncoderParameter(M_enc, CType(jpegquality, Int64))
                                 M_params.Param(0) = M_param
                                 imgx.Save(save_filename, ImgCodecInfo, M_params)
 
@@ -533,7 +533,7 @@ Public Class TiffDLL
                     Return 0
                 End If
 
-                mt = "K"
+                stage = "K"
                 '*************  regular multi-page save start  ********************************************************
 
                 internalcounter = 0
@@ -582,15 +582,15 @@ Public Class TiffDLL
                         If TiffdecoderON Then
                             ' The WPF frame is re-encoded to BMP in memory and loaded into a GDI+
                             ' Bitmap. A Bitmap built from a stream needs that stream for its whole
-                            ' lifetime, so msg is not closed here.
+                            ' lifetime, so bmpstream is not closed here.
                             Dim frame As BitmapFrame = TiffDecoder.Frames(pg)
                             Dim bmpEnc As BitmapEncoder
-                            Dim msg As MemoryStream
-                            msg = New MemoryStream()
+                            Dim bmpstream As MemoryStream
+                            bmpstream = New MemoryStream()
                             bmpEnc = New BmpBitmapEncoder
                             bmpEnc.Frames.Add(BitmapFrame.Create(CType(frame, BitmapSource)))
-                            bmpEnc.Save(msg)
-                            img = New Bitmap(msg)
+                            bmpEnc.Save(bmpstream)
+                            img = New Bitmap(bmpstream)
                         Else
                             ' SelectActiveFrame changes imgx itself. Clone then gives img its own
                             ' copy of that single page.
@@ -627,9 +627,9 @@ Public Class TiffDLL
                                 Case "GIF"
                                     img.Save(save_filename, ImageFormat.Gif)
                                 Case "JPG"
-                                    Dim jgpquality As Integer
-                                    jgpquality = init.Format.JPEGQuality
-                                    If jgpquality = 0 Then jgpquality = 70
+                                    Dim jpegquality As Integer
+                                    jpegquality = init.Format.JPEGQuality
+                                    If jpegquality = 0 Then jpegquality = 70
                                     Try
                                         Dim ImgCodecInfo As ImageCodecInfo = Nothing
                                         Dim j As Integer
@@ -641,7 +641,7 @@ Public Class TiffDLL
                                         Next
                                         Dim M_enc As System.Drawing.Imaging.Encoder = System.Drawing.Imaging.Encoder.Quality
                                         Dim M_params As New EncoderParameters(1)
-                                        Dim M_param As New EncoderParameter(M_enc, CType(jgpquality, Int64))
+                                        Dim M_param As New EncoderParameter(M_enc, CType(jpegquality, Int64))
                                         M_params.Param(0) = M_param
                                         img.Save(save_filename, ImgCodecInfo, M_params)
                                     Catch ex As Exception
@@ -681,8 +681,8 @@ Public Class TiffDLL
                         End If
                         ' Reached only with serial names, since TIF without them always sets
                         ' hasoptions. Each page therefore becomes its own single-page TIFF.
-                        ' codexinfo was set by checksyscompatibility.
-                        img.Save(save_filename, codexinfo, eps)
+                        ' codecinfo was set by checksyscompatibility.
+                        img.Save(save_filename, codecinfo, eps)
                     End If
                 Next
                 errordetail = ""
@@ -706,12 +706,12 @@ Public Class TiffDLL
                 Catch ex As Exception
 
                 End Try
-                ' keeptempfile is always True, so this deletes every file in folder p, not only
-                ' this call's copies. The temp folder must not hold files that something else
-                ' still needs. Files that are locked are skipped quietly.
-                If keeptempfile Then
+                ' sweeptempfolder is always True, so this deletes every file in tempfolder, not
+                ' only this call's copies. The temp folder must not hold files that something
+                ' else still needs. Files that are locked are skipped quietly.
+                If sweeptempfolder Then
                     Dim oldfile As String
-                    Dim fileList As String() = System.IO.Directory.GetFiles(p, "*.*")
+                    Dim fileList As String() = System.IO.Directory.GetFiles(tempfolder, "*.*")
                     For Each oldfile In fileList
                         Try
                             System.IO.File.Delete(oldfile)
@@ -724,7 +724,7 @@ Public Class TiffDLL
 
             '**************  regular multi-page save end  ************************************************************************************************************************************
 
-            mt = "M"
+            stage = "M"
             ' metric divides unit values into inches: 1 for inches, 2.54 for centimetres. Example:
             ' 2 cm at 300 dpi is 2 × 300 / 2.54 ≈ 236 px.
             If init.Metrics = InchCentimeter.Centimeters Then
@@ -744,11 +744,11 @@ Public Class TiffDLL
             Dim ImageCodecInfos() As ImageCodecInfo = ImageCodecInfo.GetImageEncoders
             For Each cdi In ImageCodecInfos
                 If cdi.MimeType = "image/tiff" Then
-                    codexinfo = cdi
+                    codecinfo = cdi
                 End If
             Next
-            mt = "N"
-            save_overwrite = False
+            stage = "N"
+            overwritechecked = False
             internalcounter = 0
             For i As Integer = first_page To last_page
                 If multipagesetting Then
@@ -775,12 +775,12 @@ Public Class TiffDLL
                         Try
                             Dim frame As BitmapFrame = TiffDecoder.Frames(pg)
                             Dim bmpEnc As BitmapEncoder
-                            Dim msg As MemoryStream
-                            msg = New MemoryStream()
+                            Dim bmpstream As MemoryStream
+                            bmpstream = New MemoryStream()
                             bmpEnc = New BmpBitmapEncoder
                             bmpEnc.Frames.Add(BitmapFrame.Create(CType(frame, BitmapSource)))
-                            bmpEnc.Save(msg)
-                            img = New Bitmap(msg)
+                            bmpEnc.Save(bmpstream)
+                            img = New Bitmap(bmpstream)
                         Catch ex As Exception
                             imgx.SelectActiveFrame(oFDimension, pg)
                             img = imgx.Clone()
@@ -818,7 +818,7 @@ Public Class TiffDLL
                 End If
 
                 'This is the only section where the options become relevant
-                mt = "P"
+                stage = "P"
                 Try
                     runoption = False
                     If hasoptions Then
@@ -966,14 +966,14 @@ Public Class TiffDLL
                 End Try
                 '************* one by one multi-page save start  *************************************************************************
                 saveFirstTime = False
-                savemulti = False
+                savelast = False
                 ' These flags drive the multi-page save: the first page starts the file and the
                 ' last page flushes it.
                 If i = first_page Then
                     saveFirstTime = True
                 End If
                 If i = last_page Then
-                    savemulti = True
+                    savelast = True
                 End If
                 If serialrequired Then
                     k = CLng("1" & init.SerialSuffix) + internalcounter - 1
@@ -982,8 +982,8 @@ Public Class TiffDLL
                 End If
                 ' Without serial names, the existence check runs only for the first page, because
                 ' later pages are appended to the same file.
-                If save_overwrite = False Or serialrequired Then
-                    save_overwrite = True
+                If overwritechecked = False Or serialrequired Then
+                    overwritechecked = True
                     If System.IO.File.Exists(save_filename) Then
                         'If overwrite notallowed then stop
                         If Not init.OverwriteFile Then
@@ -996,13 +996,13 @@ Public Class TiffDLL
                 ' A single-page source, serial naming or a format other than TIF writes each page
                 ' to its own file. Otherwise all pages are appended to one multi-page TIFF.
                 If info.pages = 1 Or serialrequired Or Not outformat = "TIF" Then
-                    multifn = savesingle(save_filename, outformat)
+                    saved = savesingle(save_filename, outformat)
                 Else
                     If info.pages > 1 Then
-                        multifn = savemultipageTiff(saveFirstTime, savemulti, save_filename)
+                        saved = savemultipageTiff(saveFirstTime, savelast, save_filename)
                     End If
                 End If
-                If Not multifn Then
+                If Not saved Then
                     ' A failed save into the root of a drive gets its own message and code -51.
                     ' Other save failures report info.lasterror with -52.
                     If Path.GetDirectoryName(save_filename) = Path.GetPathRoot(save_filename) Then
@@ -1013,7 +1013,7 @@ Public Class TiffDLL
                     Return -52
                 End If
             Next
-            mt = "Q"
+            stage = "Q"
             errordetail = ""
             errorhandling("")
             If Not bitmapStream Is Nothing Then
@@ -1035,11 +1035,11 @@ Public Class TiffDLL
             Catch ex As Exception
 
             End Try
-            ' Same sweep as the no-options branch: every file in p is deleted, and files still in
-            ' use are skipped.
-            If keeptempfile Then
+            ' Same sweep as the no-options branch: every file in tempfolder is deleted, and files
+            ' still in use are skipped.
+            If sweeptempfolder Then
                 Dim oldfile As String
-                Dim fileList As String() = System.IO.Directory.GetFiles(p, "*.*")
+                Dim fileList As String() = System.IO.Directory.GetFiles(tempfolder, "*.*")
                 For Each oldfile In fileList
                     Try
                         System.IO.File.Delete(oldfile)
@@ -1050,7 +1050,7 @@ Public Class TiffDLL
             Return 0
         Catch ex As Exception
             errordetail = ex.Message
-            errorhandling("Unspecified error (99) " & mt)
+            errorhandling("Unspecified error (99) " & stage)
             Return -99
         End Try
 
@@ -1072,16 +1072,16 @@ Public Class TiffDLL
             Dim savefirsttime As Boolean = True
             errordetail = ""
             Dim ext As String
-            Dim f1 As String = op.Merge.Directory_Filter
-            If f1 = "" Then f1 = "*.tif"
+            Dim filefilter As String = op.Merge.Directory_Filter
+            If filefilter = "" Then filefilter = "*.tif"
             Dim i1 As Integer = 0
-            Dim p As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\ZalroLin\TiffDLL200"
+            Dim tempfolder As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\ZalroLin\TiffDLL200"
             Try
-                If init.TemporaryFileFolder.Length > 2 Then p = init.TemporaryFileFolder
+                If init.TemporaryFileFolder.Length > 2 Then tempfolder = init.TemporaryFileFolder
             Catch ex As Exception
 
             End Try
-            If Not System.IO.Directory.Exists(p) Then System.IO.Directory.CreateDirectory(p)
+            If Not System.IO.Directory.Exists(tempfolder) Then System.IO.Directory.CreateDirectory(tempfolder)
 
 
             'Parameters for TIFF page save
@@ -1094,17 +1094,17 @@ Public Class TiffDLL
             Dim ImageCodecInfos() As ImageCodecInfo = ImageCodecInfo.GetImageEncoders
             For Each cdi In ImageCodecInfos
                 If cdi.MimeType = "image/tiff" Then
-                    codexinfo = cdi
+                    codecinfo = cdi
                 End If
             Next
 
             Dim stime = Now.Ticks.ToString
             ' One retry after 100 ms. If the name is still taken, the merge stops with -71.
-            Dim tmpfile As String = p & "\TempA" & stime & ".tif"
+            Dim tmpfile As String = tempfolder & "\TempA" & stime & ".tif"
             If System.IO.File.Exists(tmpfile) Then
                 Thread.Sleep(100)
                 stime = Now.Ticks.ToString
-                tmpfile = p & "\TempA" & stime & ".tif"
+                tmpfile = tempfolder & "\TempA" & stime & ".tif"
                 If System.IO.File.Exists(tmpfile) Then
                     errordetail = ""
                     info.lasterror = "Error temp file"
@@ -1145,23 +1145,23 @@ Public Class TiffDLL
                     errorhandling(info.lasterror)
                     Return -71
                 End If
-                Dim si As Integer = 0
+                Dim lastentry As Integer = 0
                 ' Finds the last set entry, searching down from maxfiles.
                 For i1 = maxfiles To 0 Step -1
                     If Not Mergefiles(i1) = "" Then
-                        si = i1
+                        lastentry = i1
                         Exit For
                     End If
                 Next
                 ' The list must have no gaps: every index up to the last set one needs a name.
-                For i1 = 0 To si
+                For i1 = 0 To lastentry
                     If Mergefiles(i1) = "" Then
                         info.lasterror = "File list must not have a gap"
                         errorhandling(info.lasterror)
                         Return -71
                     End If
                 Next
-                ReDim Preserve Mergefiles(si)
+                ReDim Preserve Mergefiles(lastentry)
             Else
                 If dirfile = "" Then
                     info.lasterror = "Syntax error. A list of files or a folder name must be given"
@@ -1170,7 +1170,7 @@ Public Class TiffDLL
                 End If
                 ReDim Mergefiles(maxfiles)
                 Dim i2 As Integer = 0
-                For Each scannedfile As String In System.IO.Directory.GetFiles(dirfile, f1)
+                For Each scannedfile As String In System.IO.Directory.GetFiles(dirfile, filefilter)
                     If Not System.IO.File.Exists(scannedfile) Then
                         info.lasterror = "Non-existing file. " & scannedfile
                         errorhandling(info.lasterror)
@@ -1195,8 +1195,8 @@ Public Class TiffDLL
                 ReDim Preserve Mergefiles(i2 - 1)
             End If
 
-            Dim savemulti As Boolean
-            Dim multifn As Boolean
+            Dim savelast As Boolean
+            Dim saved As Boolean
             Dim pg As Integer
             Dim filex As String
             Dim stamp As String
@@ -1206,7 +1206,7 @@ Public Class TiffDLL
             pg = 0
             checksyscompatibility()
             savefirsttime = True
-            savemulti = False
+            savelast = False
             stamp = Now.Ticks.ToString
             For ci = 0 To Mergefiles.GetUpperBound(0)
                 If Not Mergefiles(ci) = "" Then
@@ -1214,13 +1214,13 @@ Public Class TiffDLL
                     If Not filex = "" Then
                         ' i counts files copied so far, which keeps the temp names distinct within
                         ' one merge.
-                        tempsourcefile = p & "\A" & stamp & i.ToString & ".tmp"
-                        tempsourcefile2 = p & "\B" & stamp & i.ToString & ".tmp"
+                        tempsourcefile = tempfolder & "\A" & stamp & i.ToString & ".tmp"
+                        tempsourcefile2 = tempfolder & "\B" & stamp & i.ToString & ".tmp"
                         If System.IO.File.Exists(tempsourcefile) Then
                             Thread.Sleep(100)
                             stamp = Now.Ticks.ToString
-                            tempsourcefile = p & "\A" & stamp & i.ToString & ".tmp"
-                            tempsourcefile2 = p & "\B" & stamp & i.ToString & ".tmp"
+                            tempsourcefile = tempfolder & "\A" & stamp & i.ToString & ".tmp"
+                            tempsourcefile2 = tempfolder & "\B" & stamp & i.ToString & ".tmp"
                         End If
                         Files(i) = tempsourcefile
                         Filesx(i) = tempsourcefile2
@@ -1283,11 +1283,11 @@ Public Class TiffDLL
                             Else
                                 Try
                                     Dim frame As BitmapFrame = TiffDecoder.Frames(j)
-                                    Using msg As MemoryStream = New MemoryStream()
+                                    Using bmpstream As MemoryStream = New MemoryStream()
                                         Dim bmpEnc As BitmapEncoder = New BmpBitmapEncoder()
                                         bmpEnc.Frames.Add(BitmapFrame.Create(CType(frame, BitmapSource)))
-                                        bmpEnc.Save(msg)
-                                        img = New Bitmap(msg)
+                                        bmpEnc.Save(bmpstream)
+                                        img = New Bitmap(bmpstream)
                                     End Using
 
                                 Catch ex As Exception
@@ -1301,7 +1301,7 @@ Public Class TiffDLL
                             End If
                             ' Only the last page of the last file flushes the output.
                             If ci = Mergefiles.GetUpperBound(0) And j = pages - 1 Then
-                                savemulti = True
+                                savelast = True
                             End If
                             'all these conditions run inside savemultipageTiff
                             bits = System.Drawing.Image.GetPixelFormatSize(img.PixelFormat)
@@ -1313,8 +1313,8 @@ Public Class TiffDLL
                             minbits = bits
                             coldepth = init.Format.Colordepth
                             tiffcompr = init.Format.TiffCompression
-                            multifn = savemultipageTiff(savefirsttime, savemulti, tmpfile)
-                            If Not multifn Then
+                            saved = savemultipageTiff(savefirsttime, savelast, tmpfile)
+                            If Not saved Then
                                 ' A failed append resets Mergefiles to an empty array of 5001
                                 ' entries.
                                 ReDim Mergefiles(maxfiles)
@@ -1370,7 +1370,7 @@ Public Class TiffDLL
             ' Clears the whole temp folder, including copies left by earlier calls and by run().
             ' Delete failures are ignored.
             Dim oldfile As String
-            Dim fileList As String() = System.IO.Directory.GetFiles(p, "*.*")
+            Dim fileList As String() = System.IO.Directory.GetFiles(tempfolder, "*.*")
             For Each oldfile In fileList
                 Try
                     System.IO.File.Delete(oldfile)
@@ -1771,15 +1771,15 @@ Public Class TiffDLL
     ''' output stays open and incomplete. A single-page output passes both flags together.
     ''' </summary>
     Private Function savemultipageTiff(ByVal first As Boolean, ByVal last As Boolean, ByVal outfile As String) As Boolean
-        Dim iy As Integer
-        iy = initiate_save()
-        If iy = 0 Then iy = 5
+        Dim compression As Integer
+        compression = initiate_save()
+        If compression = 0 Then compression = 5
         ' The test in checksyscompatibility failed here, so a page still deeper than 1 bit cannot
         ' take CCITT compression and is saved LZW.
         If Not syscompatible Then
             If bits > 1 Then
-                If iy = 3 Or iy = 4 Then
-                    iy = 5
+                If compression = 3 Or compression = 4 Then
+                    compression = 5
                 End If
             End If
         End If
@@ -1789,30 +1789,30 @@ Public Class TiffDLL
                 ' keeps the output file open until the Flush.
                 bmpmultipage = img.Clone
                 Try
-                    If iy = 1 Then
+                    If compression = 1 Then
                         ' The first frame takes its compression from slot 0 of encParamsMulti.
                         ' Appended frames use slot 1 of encParamsAddFrame, because slot 0 there
                         ' holds the FrameDimensionPage save flag.
                         encParamsMulti.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(EncoderValue.CompressionNone))
-                    ElseIf iy = 3 Then
+                    ElseIf compression = 3 Then
                         encParamsMulti.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(EncoderValue.CompressionCCITT3))
-                    ElseIf iy = 4 Then
+                    ElseIf compression = 4 Then
                         encParamsMulti.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(EncoderValue.CompressionCCITT4))
                     Else
                         encParamsMulti.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(EncoderValue.CompressionLZW))
                     End If
-                    bmpmultipage.Save(outfile, codexinfo, encParamsMulti)
+                    bmpmultipage.Save(outfile, codecinfo, encParamsMulti)
                 Catch ex As Exception
                     info.lasterror = "Error saving file *"
                     Return False
                 End Try
             Else
                 Try
-                    If iy = 1 Then
+                    If compression = 1 Then
                         encParamsAddFrame.Param(1) = New EncoderParameter(encCompress, CLng(EncoderValue.CompressionNone))
-                    ElseIf iy = 3 Then
+                    ElseIf compression = 3 Then
                         encParamsAddFrame.Param(1) = New EncoderParameter(encCompress, CLng(EncoderValue.CompressionCCITT3))
-                    ElseIf iy = 4 Then
+                    ElseIf compression = 4 Then
                         encParamsAddFrame.Param(1) = New EncoderParameter(encCompress, CLng(EncoderValue.CompressionCCITT4))
                     Else
                         encParamsAddFrame.Param(1) = New EncoderParameter(encCompress, CLng(EncoderValue.CompressionLZW))
@@ -1860,9 +1860,9 @@ Public Class TiffDLL
                 Case "GIF"
                     img.Save(outfile, ImageFormat.Gif)
                 Case "JPG"
-                    Dim jgpquality As Integer
-                    jgpquality = init.Format.JPEGQuality
-                    If jgpquality = 0 Then jgpquality = 70
+                    Dim jpegquality As Integer
+                    jpegquality = init.Format.JPEGQuality
+                    If jpegquality = 0 Then jpegquality = 70
                     Try
                         Dim ImgCodecInfo As ImageCodecInfo = Nothing
                         Dim j As Integer
@@ -1874,7 +1874,7 @@ Public Class TiffDLL
                         Next
                         Dim M_enc As System.Drawing.Imaging.Encoder = System.Drawing.Imaging.Encoder.Quality
                         Dim M_params As New EncoderParameters(1)
-                        Dim M_param As New EncoderParameter(M_enc, CType(jgpquality, Int64))
+                        Dim M_param As New EncoderParameter(M_enc, CType(jpegquality, Int64))
                         M_params.Param(0) = M_param
                         img.Save(outfile, ImgCodecInfo, M_params)
                         Return True
@@ -1893,7 +1893,7 @@ Public Class TiffDLL
                     Else
                         eps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(EncoderValue.CompressionLZW))
                     End If
-                    img.Save(savename, codexinfo, eps)
+                    img.Save(savename, codecinfo, eps)
 
             End Select
             Return True
@@ -2208,7 +2208,7 @@ Public Class TiffDLL
             If Not mx = 0 Then mx = mx * xres / (metric)
             If Not ypos = 0 Then ypos = ypos * yres / (metric)
 
-            Dim fixedlocationx As Integer = fixedlocation
+            Dim requestedlocation As Integer = fixedlocation
 
             ' Locations 7 and 8 turn the page, draw at top centre, and turn it back at the end, so
             ' the text runs along a side edge.
@@ -2275,7 +2275,7 @@ Public Class TiffDLL
             End If
             g.TextRenderingHint = System.Drawing.Text.TextRenderingHint.AntiAlias
             Dim tbrush As SolidBrush
-            Dim mypena As Pen
+            Dim framepen As Pen
             If op.Annotation.Opaque Or op.Annotation.Framed Then
                 mysize = g_textmeasure.MeasureString(soutstring, drfnt)
                 Dim bcolor As Drawing.Color
@@ -2294,7 +2294,7 @@ Public Class TiffDLL
                     End If
                 End If
                 ' The frame pen is xres/50 wide, so 6 px at 300 dpi.
-                mypena = New Pen(Drawing.Color.Black, (xres / 50))
+                framepen = New Pen(Drawing.Color.Black, (xres / 50))
                 If fixedlocation > 0 And fixedlocation < 3 Then mx = mx + mysize.Height / 1.5
                 If fixedlocation = 1 Then
                     mx = mx + mysize.Height / 1.5
@@ -2323,7 +2323,7 @@ Public Class TiffDLL
                     If op.Annotation.Framed Then
                         ' The frame is drawn before the fill, so an opaque box covers the inner
                         ' half of the frame line.
-                        g.DrawRectangle(mypena, box1)
+                        g.DrawRectangle(framepen, box1)
                     End If
                     If op.Annotation.Opaque Then
                         g.FillRectangle(tbrush, box1)
@@ -2331,7 +2331,7 @@ Public Class TiffDLL
                 ElseIf sformat.Alignment = StringAlignment.Far Then
                     box1 = New Rectangle(mx - mysize.Width * xres / 100, ypos, mysize.Width * xres / 100 + mysize.Height * xres / 100 / 6, mysize.Height * yres / 100)
                     If op.Annotation.Framed Then
-                        g.DrawRectangle(mypena, box1)
+                        g.DrawRectangle(framepen, box1)
                     End If
                     If op.Annotation.Opaque Then
                         g.FillRectangle(tbrush, box1)
@@ -2339,7 +2339,7 @@ Public Class TiffDLL
                 Else
                     box1 = New Rectangle(mx, ypos, mysize.Width * xres / 100 + mysize.Height * xres / 100 / 4, mysize.Height * yres / 100)
                     If op.Annotation.Framed Then
-                        g.DrawRectangle(mypena, box1)
+                        g.DrawRectangle(framepen, box1)
                     End If
                     If op.Annotation.Opaque Then
                         g.FillRectangle(tbrush, box1)
@@ -2347,9 +2347,9 @@ Public Class TiffDLL
                 End If
             End If
             g.DrawString(soutstring, drfnt, txtbrush, mx, ypos, sformat)
-            If fixedlocationx = 7 Then
+            If requestedlocation = 7 Then
                 img.RotateFlip(RotateFlipType.Rotate270FlipNone)
-            ElseIf fixedlocationx = 8 Then
+            ElseIf requestedlocation = 8 Then
                 img.RotateFlip(RotateFlipType.Rotate90FlipNone)
             End If
             ' g is released here. Later drawing steps create their own Graphics or get one from
@@ -2367,7 +2367,7 @@ Public Class TiffDLL
     ''' entries with at least three semicolons; fewer makes spc(5) throw and the whole step fails.
     ''' </summary>
     Private Function annotation_multi() As Boolean
-        Dim focusy As Integer
+        Dim specindex As Integer
         Try
             convertTo24bit()
             imgwidth = img.Width
@@ -2380,10 +2380,10 @@ Public Class TiffDLL
             Dim ypos As Double
 
             soutstring = ""
-            focusy = 0
+            specindex = 0
 
             Do
-                soutstring = Specs(focusy)
+                soutstring = Specs(specindex)
                 If soutstring <> "" Then
                     If soutstring.IndexOf(";") > -1 Then
                         soutstring = soutstring & ";;;"
@@ -2472,8 +2472,8 @@ Public Class TiffDLL
                         g.DrawString(soutstring, drfnt, txtbrush, mx, ypos, sformat)
                     End If
                 End If
-                focusy += 1
-            Loop Until focusy > 100
+                specindex += 1
+            Loop Until specindex > 100
             g.Dispose()
             g = Nothing
             Return True
@@ -2487,7 +2487,7 @@ Public Class TiffDLL
     ''' </summary>
     Private Function imageinsert() As Boolean
         Try
-            Dim bitsx As Integer
+            Dim insertbits As Integer
             convertTo24bit()
             imgwidth = img.Width
             imgheight = img.Height
@@ -2498,21 +2498,21 @@ Public Class TiffDLL
             Dim h As Integer
             Dim w As Integer
             Dim o As Integer
-            Dim twt As Boolean
+            Dim whitetransparent As Boolean
             mx = CInt(op.Image.PointF.X * xres / metric)
             ypos = CInt(op.Image.PointF.Y * yres / metric)
             w = CInt(op.Image.SizeF.Width * xres / metric)
             h = CInt(op.Image.SizeF.Height * yres / metric)
             o = CInt(op.Image.Opacity)
-            twt = op.Image.MakeWhiteTransparent
-            bitsx = System.Drawing.Image.GetPixelFormatSize(bmp_insert.PixelFormat)
-            If bitsx = 1 Then
+            whitetransparent = op.Image.MakeWhiteTransparent
+            insertbits = System.Drawing.Image.GetPixelFormatSize(bmp_insert.PixelFormat)
+            If insertbits = 1 Then
                 If o < 255 And o > 0 Then
                     minbits = Math.Max(minbits, 4)
                 End If
             Else
-                If bitsx = 4 Then bitsx = 8
-                minbits = Math.Max(minbits, bitsx)
+                If insertbits = 4 Then insertbits = 8
+                minbits = Math.Max(minbits, insertbits)
             End If
             ' If both sizes are 0, the insert keeps its physical size: 600 px at 300 dpi on a 200
             ' dpi page becomes 400 px. If only one size is given, the other keeps the insert's
@@ -2529,7 +2529,7 @@ Public Class TiffDLL
             ' or bottom.
             If mx < 0 Then mx = imgwidth + mx - w
             If ypos < 0 Then ypos = imgheight + ypos - h
-            If twt Then bmp_insert.MakeTransparent(Color.White)
+            If whitetransparent Then bmp_insert.MakeTransparent(Color.White)
             g = Graphics.FromImage(img)
             If o = 255 Or o = 0 Then
                 g.DrawImage(bmp_insert, New Rectangle(mx, ypos, w, h), New Rectangle(0, 0, bmp_insert.Width, bmp_insert.Height), GraphicsUnit.Pixel)
@@ -2700,10 +2700,10 @@ Public Class TiffDLL
                 ' down to a multiple of 8, 1648.
                 Dim width As Integer = imgwidth / xres * op.Resolution.Horizontal
                 Dim height As Integer = imgheight / yres * op.Resolution.Vertical
-                Dim ipac As Integer = op.Resolution.Parity
-                If ipac > 0 Then
-                    width = width - (width Mod ipac)
-                    height = height - (height Mod ipac)
+                Dim parity As Integer = op.Resolution.Parity
+                If parity > 0 Then
+                    width = width - (width Mod parity)
+                    height = height - (height Mod parity)
                 End If
                 Dim bmp As New Drawing.Bitmap(width, height, PixelFormat.Format24bppRgb)
                 Dim g1 As Drawing.Graphics = Drawing.Graphics.FromImage(bmp)
@@ -2741,8 +2741,8 @@ Public Class TiffDLL
             imgheight = img.Height
             xres = img.HorizontalResolution
             yres = img.VerticalResolution
-            Dim r As Double
-            Dim rx As Double
+            Dim physicalheight As Double
+            Dim physicalwidth As Double
             Dim hnew As Integer
             Dim wnew As Integer
             wnew = 0
@@ -2779,10 +2779,10 @@ Public Class TiffDLL
             ' Keeps the physical size by changing dpi: 2480 px at 300 dpi resized to 1240 px
             ' becomes 150 dpi. Otherwise dpi stays and the physical size changes.
             If op.Resize.AdjustResolution Then
-                rx = imgwidth / xres  'Physical dimension in inches or cm
-                r = imgheight / yres
-                xres = CInt(img.Width / rx)
-                yres = CInt(img.Height / r)
+                physicalwidth = imgwidth / xres  'Physical dimension in inches or cm
+                physicalheight = imgheight / yres
+                xres = CInt(img.Width / physicalwidth)
+                yres = CInt(img.Height / physicalheight)
             End If
             img.SetResolution(xres, yres)
             Return True
@@ -3427,7 +3427,7 @@ Public Class TiffDLL
     ''' <summary>
     ''' Saves a 20×20 24-bit bitmap with CCITT4 compression to compatibilitytest.tif in AppData.
     ''' Success means the TIFF encoder accepts non-bilevel input and sets syscompatible. It also
-    ''' resets eps and codexinfo, which later TIFF saves rely on. The test file is rewritten on each
+    ''' resets eps and codecinfo, which later TIFF saves rely on. The test file is rewritten on each
     ''' call and never deleted.
     ''' </summary>
     Private Sub checksyscompatibility()
@@ -3439,13 +3439,13 @@ Public Class TiffDLL
             Dim ImageCodecInfos() As ImageCodecInfo = ImageCodecInfo.GetImageEncoders
             For Each cdi In ImageCodecInfos
                 If cdi.MimeType = "image/tiff" Then
-                    codexinfo = cdi
+                    codecinfo = cdi
                 End If
             Next
             Dim testfile As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\compatibilitytest.tif"
             Dim testx As New Bitmap(20, 20, PixelFormat.Format24bppRgb)
             eps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(EncoderValue.CompressionCCITT4))
-            testx.Save(testfile, codexinfo, eps)
+            testx.Save(testfile, codecinfo, eps)
             syscompatible = True
         Catch ex As Exception
             syscompatible = False
@@ -4043,17 +4043,17 @@ Public Class TiffDLL
                 bmi.cols(r) = intcolor(r)
             Next
             Dim ppvbits = New IntPtr()
-            Dim hMemDC As IntPtr = CreateDIBSection(IntPtr.Zero, bmi, DIB_RGB_COLORS, ppvbits, IntPtr.Zero, 0)
+            Dim hDibSection As IntPtr = CreateDIBSection(IntPtr.Zero, bmi, DIB_RGB_COLORS, ppvbits, IntPtr.Zero, 0)
             Dim screen As IntPtr = GetDC(IntPtr.Zero)
             Dim activeDC As IntPtr = CreateCompatibleDC(screen)
             SelectObject(activeDC, hBmp)
             Dim tempDC As IntPtr = CreateCompatibleDC(screen)
-            SelectObject(tempDC, hMemDC)
+            SelectObject(tempDC, hDibSection)
             BitBlt(tempDC, 0, 0, width, height, activeDC, 0, 0, SRCCOPY)
             Dim newBMP As Bitmap
             ' FromHbitmap copies the pixels, so both GDI handles can be deleted afterwards. The
             ' page's resolution is set again below.
-            newBMP = Bitmap.FromHbitmap(hMemDC)
+            newBMP = Bitmap.FromHbitmap(hDibSection)
             img.Dispose()
             img = Nothing
             img = newBMP.Clone
@@ -4061,7 +4061,7 @@ Public Class TiffDLL
             DeleteDC(tempDC)
             ReleaseDC(IntPtr.Zero, screen)
             DeleteObject(hBmp)
-            DeleteObject(hMemDC)
+            DeleteObject(hDibSection)
             img.SetResolution(xres, yres)
             bits = 8
             Try
@@ -4132,20 +4132,20 @@ Public Class TiffDLL
     ''' </summary>
     Private Function deskew_auto() As Double
         Try
-            Dim absmax As Double
-            Dim mvmax As Single
-            absmax = 0.1
-            mvmax = 20
+            Dim minangle As Double
+            Dim maxangle As Single
+            minangle = 0.1
+            maxangle = 20
             Dim bDeskewAngleDetected As Boolean = False
             convertTo24bit()
             xres = img.HorizontalResolution
             yres = img.VerticalResolution
-            Dim d1 As New gmseDeskew(img)
+            Dim deskewer As New gmseDeskew(img)
             Dim imageSkewAngle As Double
-            imageSkewAngle = d1.GetSkewAngle(bDeskewAngleDetected)
+            imageSkewAngle = deskewer.GetSkewAngle(bDeskewAngleDetected)
             Dim imageSkew As Single = Math.Abs(imageSkewAngle)
-            If imageSkew < absmax Then Return 1001
-            If imageSkew > mvmax Then Return 1002
+            If imageSkew < minangle Then Return 1001
+            If imageSkew > maxangle Then Return 1002
             Dim bmp As Bitmap
             bmp = RotateImage(img, -imageSkewAngle)
             img.Dispose()
