@@ -515,7 +515,7 @@ Public Class TiffDLL
                                 Next
                                 Dim M_enc As System.Drawing.Imaging.Encoder = System.Drawing.Imaging.Encoder.Quality
                                 Dim M_params As New EncoderParameters(1)
-                                Dim M_param As New EncoderParameter(M_enc, CType(jpegquality, Int64))
+                                Dim M_param As New EncoderParameter(M_enc, jpegquality)
                                 M_params.Param(0) = M_param
                                 imgx.Save(save_filename, ImgCodecInfo, M_params)
 
@@ -588,7 +588,7 @@ Public Class TiffDLL
                             Dim bmpstream As MemoryStream
                             bmpstream = New MemoryStream()
                             bmpEnc = New BmpBitmapEncoder
-                            bmpEnc.Frames.Add(BitmapFrame.Create(CType(frame, BitmapSource)))
+                            bmpEnc.Frames.Add(BitmapFrame.Create(frame))
                             bmpEnc.Save(bmpstream)
                             img = New Bitmap(bmpstream)
                         Else
@@ -641,7 +641,7 @@ Public Class TiffDLL
                                         Next
                                         Dim M_enc As System.Drawing.Imaging.Encoder = System.Drawing.Imaging.Encoder.Quality
                                         Dim M_params As New EncoderParameters(1)
-                                        Dim M_param As New EncoderParameter(M_enc, CType(jpegquality, Int64))
+                                        Dim M_param As New EncoderParameter(M_enc, jpegquality)
                                         M_params.Param(0) = M_param
                                         img.Save(save_filename, ImgCodecInfo, M_params)
                                     Catch ex As Exception
@@ -778,7 +778,7 @@ Public Class TiffDLL
                             Dim bmpstream As MemoryStream
                             bmpstream = New MemoryStream()
                             bmpEnc = New BmpBitmapEncoder
-                            bmpEnc.Frames.Add(BitmapFrame.Create(CType(frame, BitmapSource)))
+                            bmpEnc.Frames.Add(BitmapFrame.Create(frame))
                             bmpEnc.Save(bmpstream)
                             img = New Bitmap(bmpstream)
                         Catch ex As Exception
@@ -1285,7 +1285,7 @@ Public Class TiffDLL
                                     Dim frame As BitmapFrame = TiffDecoder.Frames(j)
                                     Using bmpstream As MemoryStream = New MemoryStream()
                                         Dim bmpEnc As BitmapEncoder = New BmpBitmapEncoder()
-                                        bmpEnc.Frames.Add(BitmapFrame.Create(CType(frame, BitmapSource)))
+                                        bmpEnc.Frames.Add(BitmapFrame.Create(frame))
                                         bmpEnc.Save(bmpstream)
                                         img = New Bitmap(bmpstream)
                                     End Using
@@ -1526,7 +1526,6 @@ Public Class TiffDLL
     Private Function initiate_save() As Integer
         Dim c As Boolean
         Dim i As Integer = 0
-        Dim i1 As Integer
         Try
             bits = System.Drawing.Image.GetPixelFormatSize(img.PixelFormat)
             ' No explicit depth or compression: minbits decides. 1 gives mono G4, 4 gives
@@ -1760,9 +1759,8 @@ Public Class TiffDLL
             End If
             Return i
         Catch ex As Exception
-            i1 = 5
+            Return 5
         End Try
-        Return i1
     End Function
     ''' <summary>
     ''' Writes one page of a multi-page TIFF. first=True starts outfile afresh with the MultiFrame
@@ -1827,7 +1825,7 @@ Public Class TiffDLL
                     Return False
                 End Try
             End If
-            If (last) Then
+            If last Then
                 bmpmultipage.SaveAdd(encParamsCloseFrame)
             End If
             Return True
@@ -1838,8 +1836,6 @@ Public Class TiffDLL
     End Function
     Private Function savesingle(ByVal outfile As String, ByVal fmt As String) As Boolean
         Dim i As Integer
-        Dim savename As String = ""
-        i = 0
         i = initiate_save()
         If i = 0 Then i = 5
         If Not syscompatible Then
@@ -1874,7 +1870,7 @@ Public Class TiffDLL
                         Next
                         Dim M_enc As System.Drawing.Imaging.Encoder = System.Drawing.Imaging.Encoder.Quality
                         Dim M_params As New EncoderParameters(1)
-                        Dim M_param As New EncoderParameter(M_enc, CType(jpegquality, Int64))
+                        Dim M_param As New EncoderParameter(M_enc, jpegquality)
                         M_params.Param(0) = M_param
                         img.Save(outfile, ImgCodecInfo, M_params)
                         Return True
@@ -1883,7 +1879,6 @@ Public Class TiffDLL
                         Return True
                     End Try
                 Case Else
-                    savename = outfile
                     If i = 1 Then
                         eps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(EncoderValue.CompressionNone))
                     ElseIf i = 3 Then
@@ -1893,7 +1888,7 @@ Public Class TiffDLL
                     Else
                         eps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(EncoderValue.CompressionLZW))
                     End If
-                    img.Save(savename, codecinfo, eps)
+                    img.Save(outfile, codecinfo, eps)
 
             End Select
             Return True
@@ -2503,7 +2498,7 @@ Public Class TiffDLL
             ypos = CInt(op.Image.PointF.Y * yres / metric)
             w = CInt(op.Image.SizeF.Width * xres / metric)
             h = CInt(op.Image.SizeF.Height * yres / metric)
-            o = CInt(op.Image.Opacity)
+            o = op.Image.Opacity
             whitetransparent = op.Image.MakeWhiteTransparent
             insertbits = System.Drawing.Image.GetPixelFormatSize(bmp_insert.PixelFormat)
             If insertbits = 1 Then
@@ -2614,11 +2609,11 @@ Public Class TiffDLL
                 If w3 = 1 Then
                     ' Solid text size: the medium setting at 300 dpi gives fs = 75, drawn with a
                     ' 300 px font.
-                    fs = (((35) * xres) / 100)
+                    fs = 35 * xres / 100
                 ElseIf w3 = 3 Then
-                    fs = (((20) * xres) / 100)
+                    fs = 20 * xres / 100
                 Else
-                    fs = (((25) * xres) / 100)
+                    fs = 25 * xres / 100
                 End If
                 newcolor = Drawing.Color.Black
                 ' The pre-Win7 path uses a darker fill.
@@ -2722,7 +2717,7 @@ Public Class TiffDLL
             Else
                 convertTo24bit()
             End If
-            img.SetResolution(CSng(op.Resolution.Horizontal), CSng(op.Resolution.Vertical))
+            img.SetResolution(op.Resolution.Horizontal, op.Resolution.Vertical)
             xres = op.Resolution.Horizontal
             yres = op.Resolution.Vertical
             Return True
@@ -2807,7 +2802,6 @@ Public Class TiffDLL
             Dim bmp As Bitmap
             Dim wt As Integer
             Dim ht As Integer
-            Dim fillcolor As Drawing.Color
             Dim g2 As Graphics
             Dim x As Integer
             Dim y As Integer
@@ -2830,44 +2824,41 @@ Public Class TiffDLL
             If ht < img.Height Then ht = img.Height
 
             align = op.Canvas.Alignment
-            Dim nx As Integer = wt
-            Dim ny As Integer = ht
-            bmp = New Drawing.Bitmap(nx, ny, PixelFormat.Format24bppRgb)
+            bmp = New Drawing.Bitmap(wt, ht, PixelFormat.Format24bppRgb)
             g2 = Drawing.Graphics.FromImage(bmp)
-            fillcolor = Drawing.Color.White
-            g2.Clear(fillcolor)
+            g2.Clear(Drawing.Color.White)
             x = 0
             y = 0
             Select Case align
                 Case 1
-                    x = (nx - imgwidth) / 2
-                    y = (ny - imgheight) / 2
+                    x = (wt - imgwidth) / 2
+                    y = (ht - imgheight) / 2
                 Case 2
-                    x = (nx - imgwidth) / 2
+                    x = (wt - imgwidth) / 2
                     y = 0
                 Case 3
-                    x = (nx - imgwidth)
-                    y = (ny - imgheight) / 2
+                    x = (wt - imgwidth)
+                    y = (ht - imgheight) / 2
                 Case 4
-                    x = (nx - imgwidth) / 2
-                    y = (ny - imgheight)
+                    x = (wt - imgwidth) / 2
+                    y = (ht - imgheight)
                 Case 5
                     x = 0
-                    y = (ny - imgheight) / 2
+                    y = (ht - imgheight) / 2
                 Case 6
-                    x = (nx - imgwidth)
+                    x = (wt - imgwidth)
                     y = 0
                 Case 7
-                    x = (nx - imgwidth)
-                    y = (ny - imgheight)
+                    x = (wt - imgwidth)
+                    y = (ht - imgheight)
                 Case 8
                     x = 0
-                    y = (ny - imgheight)
+                    y = (ht - imgheight)
                 Case 9
                     x = 0
                     y = 0
                 Case Else
-                    x = (nx - imgwidth)
+                    x = (wt - imgwidth)
                     y = 0
             End Select
 
@@ -3270,7 +3261,6 @@ Public Class TiffDLL
             Else
                 minbits = Math.Max(minbits, 8)
             End If
-            Dim ck = c1.ToArgb
             bmp = img.Clone
             Dim hdc As Integer
             Dim mdc As Integer
@@ -3518,7 +3508,6 @@ Public Class TiffDLL
         Dim errdir As String
         Dim path2 As String
         mynow = Now
-        mynow.ToShortDateString()
         errstr = mynow.ToString("MM/dd/yyyy hh:mm") & "   " & errstr & Chr(13) & Chr(10)
         ' The leading space makes a null ErrorLogfile become "" after Trim, so the default log
         ' under the temp folder is used.
@@ -3607,10 +3596,9 @@ Public Class TiffDLL
     Private Function convertto1bit_preWin7() As Boolean
         Dim L As Single
         Dim bmpRead As System.Drawing.Bitmap
-        Dim bmpSource As System.Drawing.Bitmap
         Dim srcData As BitmapData
         Dim destData As BitmapData
-        Dim bytes As Byte
+        Dim pixelbyte As Byte
         Dim c1 As System.Drawing.Color
         Try
             Dim ms As MemoryStream
@@ -3619,19 +3607,13 @@ Public Class TiffDLL
             img.Save(ms, ImageFormat.Gif)
             bmpRead = New Bitmap(ms)
 
-            L = 0.0
-            bmpSource = bmpRead
-            srcData = bmpSource.LockBits(New Rectangle(0, 0, bmpSource.Width, bmpSource.Height), ImageLockMode.ReadOnly, bmpSource.PixelFormat)
-            img = New Bitmap(bmpSource.Width, bmpSource.Height, PixelFormat.Format1bppIndexed)
-            bmpSource = img
-            destData = bmpSource.LockBits(New Rectangle(0, 0, img.Width, img.Height), ImageLockMode.ReadWrite, PixelFormat.Format1bppIndexed)
+            srcData = bmpRead.LockBits(New Rectangle(0, 0, bmpRead.Width, bmpRead.Height), ImageLockMode.ReadOnly, bmpRead.PixelFormat)
+            img = New Bitmap(bmpRead.Width, bmpRead.Height, PixelFormat.Format1bppIndexed)
+            destData = img.LockBits(New Rectangle(0, 0, img.Width, img.Height), ImageLockMode.ReadWrite, PixelFormat.Format1bppIndexed)
             For y As Integer = 0 To bmpRead.Height - 1
                 For x As Integer = 0 To bmpRead.Width - 1
-                    'Calculate the pixel's offset, which I
-                    'termed ptc here for purposes of this
-                    'code sample.
-                    Dim ptc As Integer = (y * srcData.Stride) + (x * 1)
-                    c1 = bmpRead.Palette.Entries(System.Runtime.InteropServices.Marshal.ReadByte(srcData.Scan0, ptc))
+                    Dim offset As Integer = (y * srcData.Stride) + x
+                    c1 = bmpRead.Palette.Entries(System.Runtime.InteropServices.Marshal.ReadByte(srcData.Scan0, offset))
                     L = c1.GetBrightness()
                     If L < 0.5 Then
                         SetIndexedPixel(x, y, destData, True)
@@ -3642,10 +3624,10 @@ Public Class TiffDLL
             bmpRead.UnlockBits(srcData)
             For k As Integer = 0 To img.Height - 1
                 For j As Integer = 0 To (img.Width + 7) \ 8 - 1
-                    Dim ptc As Integer = (k * destData.Stride) + (j)
-                    bytes = System.Runtime.InteropServices.Marshal.ReadByte(destData.Scan0, ptc)
-                    bytes = 255 - bytes
-                    System.Runtime.InteropServices.Marshal.WriteByte(destData.Scan0, ptc, bytes)
+                    Dim offset As Integer = (k * destData.Stride) + j
+                    pixelbyte = System.Runtime.InteropServices.Marshal.ReadByte(destData.Scan0, offset)
+                    pixelbyte = 255 - pixelbyte
+                    System.Runtime.InteropServices.Marshal.WriteByte(destData.Scan0, offset, pixelbyte)
                 Next
             Next
             img.UnlockBits(destData)
@@ -3661,7 +3643,7 @@ Public Class TiffDLL
     ''' The leftmost pixel is the high bit. Example: x = 10 is byte 1 with mask &amp;H20.
     ''' </summary>
     Protected Sub SetIndexedPixel(ByVal x As Integer, ByVal y As Integer, ByVal bmd As BitmapData, ByVal pixel As Boolean)
-        Dim index As Integer = y * bmd.Stride + (CInt(x >> 3))
+        Dim index As Integer = y * bmd.Stride + (x >> 3)
         Dim p As Byte = System.Runtime.InteropServices.Marshal.ReadByte(bmd.Scan0, index)
         Dim mask As Byte = CByte(&H80 >> (x And &H7))
         If pixel Then
@@ -3695,13 +3677,13 @@ Public Class TiffDLL
             If bits = 1 Then
                 Dim tcv As TiffBitmapEncoder
                 tcv = New TiffBitmapEncoder()
-                tcv.Frames.Add(BitmapFrame.Create(CType(bitmapImage1, BitmapSource)))
+                tcv.Frames.Add(BitmapFrame.Create(bitmapImage1))
                 tcv.Save(ms2)
                 img = New Bitmap(ms2)
             ElseIf bits = 8 Then
                 Dim tcv As GifBitmapEncoder
                 tcv = New GifBitmapEncoder()
-                tcv.Frames.Add(BitmapFrame.Create(CType(bitmapImage1, BitmapSource)))
+                tcv.Frames.Add(BitmapFrame.Create(bitmapImage1))
                 tcv.Save(ms2)
                 img = New Bitmap(ms2)
             End If
@@ -3764,7 +3746,7 @@ Public Class TiffDLL
             Dim hBmp As IntPtr = origbmp.GetHbitmap()
             Dim bmi As New BITMAPINFO()
             ' 40 is the header size without the colour table.
-            bmi.biSize = CType(40, UInteger)
+            bmi.biSize = 40
             bmi.biWidth = width
             ' A positive height makes a bottom-up DIB, the GDI default.
             bmi.biHeight = height
