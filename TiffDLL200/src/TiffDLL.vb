@@ -193,7 +193,7 @@ Public Class TiffDLL
                 Return -9
             End Try
             If Not System.IO.File.Exists(init.File_in) Then
-                errorhandling("Source file: " & init.File_in & Chr(13) & Chr(10) & "Source file does not exist")
+                errorhandling("Source file: " & init.File_in & vbCrLf & "Source file does not exist")
                 Return -1
             End If
 
@@ -661,20 +661,20 @@ Public Class TiffDLL
                         ' CCITT encodes only bilevel images.
                         Dim ibit As Integer = System.Drawing.Image.GetPixelFormatSize(img.PixelFormat)
                         Dim itc As Integer = init.Format.TiffCompression
-                        If itc = 0 Then
+                        If itc = TiffCompression.UseDefault Then
                             If ibit = 1 Then
-                                itc = 4
+                                itc = TiffCompression.CCITT4_Group4_mono
                             Else
-                                itc = 5
+                                itc = TiffCompression.LZW_mono_or_color
                             End If
-                        ElseIf itc = 4 Or itc = 3 Then
-                            If ibit > 1 Then itc = 5
+                        ElseIf itc = TiffCompression.CCITT4_Group4_mono Or itc = TiffCompression.CCITT3_Group3_mono Then
+                            If ibit > 1 Then itc = TiffCompression.LZW_mono_or_color
                         End If
-                        If itc = 1 Then
+                        If itc = TiffCompression.Uncompressed Then
                             eps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(EncoderValue.CompressionNone))
-                        ElseIf itc = 3 Then
+                        ElseIf itc = TiffCompression.CCITT3_Group3_mono Then
                             eps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(EncoderValue.CompressionCCITT3))
-                        ElseIf itc = 4 Then
+                        ElseIf itc = TiffCompression.CCITT4_Group4_mono Then
                             eps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(EncoderValue.CompressionCCITT4))
                         Else
                             eps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(EncoderValue.CompressionLZW))
@@ -1525,7 +1525,7 @@ Public Class TiffDLL
     ''' </summary>
     Private Function initiate_save() As Integer
         Dim c As Boolean
-        Dim i As Integer = 0
+        Dim compression As Integer = 0
         Try
             bits = System.Drawing.Image.GetPixelFormatSize(img.PixelFormat)
             ' No explicit depth or compression: minbits decides. 1 gives mono G4, 4 gives
@@ -1535,27 +1535,27 @@ Public Class TiffDLL
                 Select Case minbits
                     Case 1
                         If bits = 1 Then
-                            i = 4
+                            compression = TiffCompression.CCITT4_Group4_mono
                         Else
                             If Not syscompatible Then
                                 ' Without the system encoder the page is converted by hand. If
                                 ' that fails, the page keeps its depth and is saved LZW.
                                 c = convertto1bit_preWin7()
                                 If c Then
-                                    i = 4
+                                    compression = TiffCompression.CCITT4_Group4_mono
                                 Else
-                                    i = 5
+                                    compression = TiffCompression.LZW_mono_or_color
                                 End If
                             Else
                                 ' On systems that passed checksyscompatibility, a page deeper than
                                 ' 1 bit is handed to the CCITT4 encoder unchanged, relying on the
                                 ' same conversion the test save exercised.
-                                i = 4
+                                compression = TiffCompression.CCITT4_Group4_mono
                             End If
                         End If
                     Case 4
                         If bits = 1 Then
-                            i = 4
+                            compression = TiffCompression.CCITT4_Group4_mono
                         Else
                             If syscompatible Then
                                 c = convert2mono()
@@ -1563,23 +1563,23 @@ Public Class TiffDLL
                                 c = convertto1bit_preWin7()
                             End If
                             If c Then
-                                i = 4
+                                compression = TiffCompression.CCITT4_Group4_mono
                             Else
-                                i = 5
+                                compression = TiffCompression.LZW_mono_or_color
                             End If
                         End If
                     Case 8
                         If bits = 1 Then
-                            i = 4
+                            compression = TiffCompression.CCITT4_Group4_mono
                         Else
                             c = convertto8bit()
-                            i = 5
+                            compression = TiffCompression.LZW_mono_or_color
                         End If
                     Case Else
                         If bits = 1 Then
-                            i = 4
+                            compression = TiffCompression.CCITT4_Group4_mono
                         Else
-                            i = 5
+                            compression = TiffCompression.LZW_mono_or_color
                         End If
                 End Select
             ElseIf Not coldepth = Colordepth.UseDefault And tiffcompr = TiffCompression.UseDefault Then
@@ -1591,18 +1591,18 @@ Public Class TiffDLL
                             c = convertto1bit_preWin7()
                         End If
                         If c Then
-                            i = 4
+                            compression = TiffCompression.CCITT4_Group4_mono
                         Else
-                            i = 5
+                            compression = TiffCompression.LZW_mono_or_color
                         End If
                     Else
-                        i = 4
+                        compression = TiffCompression.CCITT4_Group4_mono
                     End If
                 ElseIf init.Format.Colordepth = Colordepth.Color_8bit Then
                     If bits > 8 Then
                         c = convertto8bit()
                     End If
-                    i = 5
+                    compression = TiffCompression.LZW_mono_or_color
                 ElseIf init.Format.Colordepth = Colordepth.Color_TrueColor_24bit Then
                     ' convertTo24bit skips its work while rebuilt is True, so the flag is cleared
                     ' first to force a real redraw.
@@ -1610,14 +1610,14 @@ Public Class TiffDLL
                         rebuilt = False
                         convertTo24bit()
                     End If
-                    i = 5
+                    compression = TiffCompression.LZW_mono_or_color
                 End If
             ElseIf coldepth = Colordepth.UseDefault And Not tiffcompr = TiffCompression.UseDefault Then
                 ' Explicit compression only: G3 and G4 first try to bring the page down to 1 bit.
                 ' A page that stays above 1 bit is saved LZW.
                 If init.Format.TiffCompression = TiffCompression.CCITT3_Group3_mono Then
                     If bits = 1 Then
-                        i = 3
+                        compression = TiffCompression.CCITT3_Group3_mono
                     ElseIf bits > 1 Then
                         If minbits = 1 Then
                             If Not syscompatible Then
@@ -1626,9 +1626,9 @@ Public Class TiffDLL
                                 c = True
                             End If
                             If c Then
-                                i = 3
+                                compression = TiffCompression.CCITT3_Group3_mono
                             Else
-                                i = 5
+                                compression = TiffCompression.LZW_mono_or_color
                             End If
                         ElseIf minbits = 4 Then
                             If syscompatible Then
@@ -1637,20 +1637,20 @@ Public Class TiffDLL
                                 c = convertto1bit_preWin7()
                             End If
                             If c Then
-                                i = 3
+                                compression = TiffCompression.CCITT3_Group3_mono
                             Else
-                                i = 5
+                                compression = TiffCompression.LZW_mono_or_color
                             End If
                         ElseIf minbits = 8 Then
                             c = convertto8bit()
-                            i = 5
+                            compression = TiffCompression.LZW_mono_or_color
                         Else
-                            i = 5
+                            compression = TiffCompression.LZW_mono_or_color
                         End If
                     End If
                 ElseIf init.Format.TiffCompression = TiffCompression.CCITT4_Group4_mono Then
                     If bits = 1 Then
-                        i = 4
+                        compression = TiffCompression.CCITT4_Group4_mono
                     ElseIf bits > 1 Then
                         If minbits = 1 Then
                             If Not syscompatible Then
@@ -1659,9 +1659,9 @@ Public Class TiffDLL
                                 c = True
                             End If
                             If c Then
-                                i = 4
+                                compression = TiffCompression.CCITT4_Group4_mono
                             Else
-                                i = 5
+                                compression = TiffCompression.LZW_mono_or_color
                             End If
                         ElseIf minbits = 4 Then
                             If syscompatible Then
@@ -1670,21 +1670,21 @@ Public Class TiffDLL
                                 c = convertto1bit_preWin7()
                             End If
                             If c Then
-                                i = 4
+                                compression = TiffCompression.CCITT4_Group4_mono
                             Else
-                                i = 5
+                                compression = TiffCompression.LZW_mono_or_color
                             End If
                         ElseIf minbits = 8 Then
                             c = convertto8bit()
-                            i = 5
+                            compression = TiffCompression.LZW_mono_or_color
                         Else
-                            i = 5
+                            compression = TiffCompression.LZW_mono_or_color
                         End If
                     End If
                 ElseIf init.Format.TiffCompression = TiffCompression.LZW_mono_or_color Then
-                    i = 5
+                    compression = TiffCompression.LZW_mono_or_color
                 ElseIf init.Format.TiffCompression = TiffCompression.Uncompressed Then
-                    i = 1
+                    compression = TiffCompression.Uncompressed
                 End If
             ElseIf Not coldepth = Colordepth.UseDefault And Not init.Format.TiffCompression = TiffCompression.UseDefault Then
                 Select Case init.Format.Colordepth
@@ -1693,9 +1693,9 @@ Public Class TiffDLL
                             c = convertto8bit()
                         End If
                         If init.Format.TiffCompression = TiffCompression.Uncompressed Then
-                            i = 1
+                            compression = TiffCompression.Uncompressed
                         Else
-                            i = 5
+                            compression = TiffCompression.LZW_mono_or_color
                         End If
                     Case Colordepth.Color_TrueColor_24bit
                         If Not bits = 24 Then
@@ -1703,12 +1703,12 @@ Public Class TiffDLL
                             convertTo24bit()
                         End If
                         If init.Format.TiffCompression = TiffCompression.Uncompressed Then
-                            i = 1
+                            compression = TiffCompression.Uncompressed
                         Else
-                            i = 5
+                            compression = TiffCompression.LZW_mono_or_color
                         End If
                     Case Colordepth.Mono_Black
-                        i = 5
+                        compression = TiffCompression.LZW_mono_or_color
                         If bits > 1 Then
                             If syscompatible Then
                                 c = convert2mono()
@@ -1718,19 +1718,19 @@ Public Class TiffDLL
                         End If
                         If c Then
                             If init.Format.TiffCompression = TiffCompression.CCITT3_Group3_mono Then
-                                i = 3
+                                compression = TiffCompression.CCITT3_Group3_mono
                             ElseIf init.Format.TiffCompression = TiffCompression.CCITT4_Group4_mono Then
-                                i = 4
+                                compression = TiffCompression.CCITT4_Group4_mono
                             ElseIf init.Format.TiffCompression = TiffCompression.Uncompressed Then
-                                i = 1
+                                compression = TiffCompression.Uncompressed
                             Else
-                                i = 5
+                                compression = TiffCompression.LZW_mono_or_color
                             End If
                         Else
-                            i = 5
+                            compression = TiffCompression.LZW_mono_or_color
                         End If
                     Case Colordepth.Mono_Raw
-                        i = 5
+                        compression = TiffCompression.LZW_mono_or_color
                         If bits > 1 Then
                             If syscompatible Then
                                 c = convert2mono()
@@ -1740,24 +1740,24 @@ Public Class TiffDLL
                         End If
                         If c Then
                             If init.Format.TiffCompression = TiffCompression.CCITT3_Group3_mono Then
-                                i = 3
+                                compression = TiffCompression.CCITT3_Group3_mono
                             ElseIf init.Format.TiffCompression = TiffCompression.CCITT4_Group4_mono Then
-                                i = 4
+                                compression = TiffCompression.CCITT4_Group4_mono
                             ElseIf init.Format.TiffCompression = TiffCompression.Uncompressed Then
-                                i = 1
+                                compression = TiffCompression.Uncompressed
                             Else
-                                i = 5
+                                compression = TiffCompression.LZW_mono_or_color
                             End If
                         Else
-                            i = 5
+                            compression = TiffCompression.LZW_mono_or_color
                         End If
                     Case Else
-                        i = 5
+                        compression = TiffCompression.LZW_mono_or_color
                 End Select
             Else
-                i = 5
+                compression = TiffCompression.LZW_mono_or_color
             End If
-            Return i
+            Return compression
         Catch ex As Exception
             Return 5
         End Try
@@ -1771,13 +1771,13 @@ Public Class TiffDLL
     Private Function savemultipageTiff(ByVal first As Boolean, ByVal last As Boolean, ByVal outfile As String) As Boolean
         Dim compression As Integer
         compression = initiate_save()
-        If compression = 0 Then compression = 5
+        If compression = TiffCompression.UseDefault Then compression = TiffCompression.LZW_mono_or_color
         ' The test in checksyscompatibility failed here, so a page still deeper than 1 bit cannot
         ' take CCITT compression and is saved LZW.
         If Not syscompatible Then
             If bits > 1 Then
-                If compression = 3 Or compression = 4 Then
-                    compression = 5
+                If compression = TiffCompression.CCITT3_Group3_mono Or compression = TiffCompression.CCITT4_Group4_mono Then
+                    compression = TiffCompression.LZW_mono_or_color
                 End If
             End If
         End If
@@ -1787,14 +1787,14 @@ Public Class TiffDLL
                 ' keeps the output file open until the Flush.
                 bmpmultipage = img.Clone
                 Try
-                    If compression = 1 Then
+                    If compression = TiffCompression.Uncompressed Then
                         ' The first frame takes its compression from slot 0 of encParamsMulti.
                         ' Appended frames use slot 1 of encParamsAddFrame, because slot 0 there
                         ' holds the FrameDimensionPage save flag.
                         encParamsMulti.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(EncoderValue.CompressionNone))
-                    ElseIf compression = 3 Then
+                    ElseIf compression = TiffCompression.CCITT3_Group3_mono Then
                         encParamsMulti.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(EncoderValue.CompressionCCITT3))
-                    ElseIf compression = 4 Then
+                    ElseIf compression = TiffCompression.CCITT4_Group4_mono Then
                         encParamsMulti.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(EncoderValue.CompressionCCITT4))
                     Else
                         encParamsMulti.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(EncoderValue.CompressionLZW))
@@ -1806,11 +1806,11 @@ Public Class TiffDLL
                 End Try
             Else
                 Try
-                    If compression = 1 Then
+                    If compression = TiffCompression.Uncompressed Then
                         encParamsAddFrame.Param(1) = New EncoderParameter(encCompress, CLng(EncoderValue.CompressionNone))
-                    ElseIf compression = 3 Then
+                    ElseIf compression = TiffCompression.CCITT3_Group3_mono Then
                         encParamsAddFrame.Param(1) = New EncoderParameter(encCompress, CLng(EncoderValue.CompressionCCITT3))
-                    ElseIf compression = 4 Then
+                    ElseIf compression = TiffCompression.CCITT4_Group4_mono Then
                         encParamsAddFrame.Param(1) = New EncoderParameter(encCompress, CLng(EncoderValue.CompressionCCITT4))
                     Else
                         encParamsAddFrame.Param(1) = New EncoderParameter(encCompress, CLng(EncoderValue.CompressionLZW))
@@ -1835,23 +1835,23 @@ Public Class TiffDLL
         End Try
     End Function
     Private Function savesingle(ByVal outfile As String, ByVal fmt As String) As Boolean
-        Dim i As Integer
-        i = initiate_save()
-        If i = 0 Then i = 5
+        Dim compression As Integer
+        compression = initiate_save()
+        If compression = TiffCompression.UseDefault Then compression = TiffCompression.LZW_mono_or_color
         If Not syscompatible Then
             If bits > 1 Then
-                If i = 3 Or i = 4 Then
-                    i = 5
+                If compression = TiffCompression.CCITT3_Group3_mono Or compression = TiffCompression.CCITT4_Group4_mono Then
+                    compression = TiffCompression.LZW_mono_or_color
                 End If
             End If
         End If
         Try
             Select Case fmt
                 Case "BMP"
-                    i = initiate_save()
+                    compression = initiate_save()
                     img.Save(outfile, ImageFormat.Bmp)
                 Case "PNG"
-                    i = initiate_save()
+                    compression = initiate_save()
                     img.Save(outfile, ImageFormat.Png)
                 Case "GIF"
                     img.Save(outfile, ImageFormat.Gif)
@@ -1879,11 +1879,11 @@ Public Class TiffDLL
                         Return True
                     End Try
                 Case Else
-                    If i = 1 Then
+                    If compression = TiffCompression.Uncompressed Then
                         eps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(EncoderValue.CompressionNone))
-                    ElseIf i = 3 Then
+                    ElseIf compression = TiffCompression.CCITT3_Group3_mono Then
                         eps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(EncoderValue.CompressionCCITT3))
-                    ElseIf i = 4 Then
+                    ElseIf compression = TiffCompression.CCITT4_Group4_mono Then
                         eps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(EncoderValue.CompressionCCITT4))
                     Else
                         eps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(EncoderValue.CompressionLZW))
@@ -2427,9 +2427,9 @@ Public Class TiffDLL
                         Dim sformat = New StringFormat()
                         sformat.Alignment = StringAlignment.Near
                         Select Case Val(spc(4))
-                            Case 1
+                            Case AlignmentText.Center
                                 sformat.Alignment = StringAlignment.Center
-                            Case 2
+                            Case AlignmentText.Right
                                 sformat.Alignment = StringAlignment.Far
                         End Select
                         If Not mx = 0 Then mx = mx * xres / (metric)
@@ -2502,7 +2502,7 @@ Public Class TiffDLL
             whitetransparent = op.Image.MakeWhiteTransparent
             insertbits = System.Drawing.Image.GetPixelFormatSize(bmp_insert.PixelFormat)
             If insertbits = 1 Then
-                If o < 255 And o > 0 Then
+                If o < Opacity.OpacityFull And o > 0 Then
                     minbits = Math.Max(minbits, 4)
                 End If
             Else
@@ -2526,7 +2526,7 @@ Public Class TiffDLL
             If ypos < 0 Then ypos = imgheight + ypos - h
             If whitetransparent Then bmp_insert.MakeTransparent(Color.White)
             g = Graphics.FromImage(img)
-            If o = 255 Or o = 0 Then
+            If o = Opacity.OpacityFull Or o = 0 Then
                 g.DrawImage(bmp_insert, New Rectangle(mx, ypos, w, h), New Rectangle(0, 0, bmp_insert.Width, bmp_insert.Height), GraphicsUnit.Pixel)
             Else
                 Dim alpha As Double
@@ -3497,7 +3497,7 @@ Public Class TiffDLL
         If currentpage = 0 Then pg = ""
         Dim errstr As String
         errstr = "Error: " & err & " " & init.File_in & " " & pg
-        If Not errordetail = "" Then errstr = errstr & Chr(13) & Chr(10) & errordetail
+        If Not errordetail = "" Then errstr = errstr & vbCrLf & errordetail
         info.lasterror = errstr
         If Not init.ErrorMessage_off Then System.Windows.MessageBox.Show(errstr, "Error", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Error)
         If init.Errorlog_off Then
@@ -3508,7 +3508,7 @@ Public Class TiffDLL
         Dim errdir As String
         Dim path2 As String
         mynow = Now
-        errstr = mynow.ToString("MM/dd/yyyy hh:mm") & "   " & errstr & Chr(13) & Chr(10)
+        errstr = mynow.ToString("MM/dd/yyyy hh:mm") & "   " & errstr & vbCrLf
         ' The leading space makes a null ErrorLogfile become "" after Trim, so the default log
         ' under the temp folder is used.
         errfile = " " & init.ErrorLogfile
