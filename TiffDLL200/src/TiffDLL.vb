@@ -660,21 +660,21 @@ Public Class TiffDLL
                         ' or G4 request on a page deeper than 1 bit falls back to LZW, because
                         ' CCITT encodes only bilevel images.
                         Dim ibit As Integer = System.Drawing.Image.GetPixelFormatSize(img.PixelFormat)
-                        Dim itc As Integer = init.Format.TiffCompression
-                        If itc = TiffCompression.UseDefault Then
+                        Dim compression As Integer = init.Format.TiffCompression
+                        If compression = TiffCompression.UseDefault Then
                             If ibit = 1 Then
-                                itc = TiffCompression.CCITT4_Group4_mono
+                                compression = TiffCompression.CCITT4_Group4_mono
                             Else
-                                itc = TiffCompression.LZW_mono_or_color
+                                compression = TiffCompression.LZW_mono_or_color
                             End If
-                        ElseIf itc = TiffCompression.CCITT4_Group4_mono Or itc = TiffCompression.CCITT3_Group3_mono Then
-                            If ibit > 1 Then itc = TiffCompression.LZW_mono_or_color
+                        ElseIf compression = TiffCompression.CCITT4_Group4_mono Or compression = TiffCompression.CCITT3_Group3_mono Then
+                            If ibit > 1 Then compression = TiffCompression.LZW_mono_or_color
                         End If
-                        If itc = TiffCompression.Uncompressed Then
+                        If compression = TiffCompression.Uncompressed Then
                             eps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(EncoderValue.CompressionNone))
-                        ElseIf itc = TiffCompression.CCITT3_Group3_mono Then
+                        ElseIf compression = TiffCompression.CCITT3_Group3_mono Then
                             eps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(EncoderValue.CompressionCCITT3))
-                        ElseIf itc = TiffCompression.CCITT4_Group4_mono Then
+                        ElseIf compression = TiffCompression.CCITT4_Group4_mono Then
                             eps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(EncoderValue.CompressionCCITT4))
                         Else
                             eps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(EncoderValue.CompressionLZW))
@@ -3506,7 +3506,7 @@ Public Class TiffDLL
         Dim mynow As Date
         Dim errfile As String
         Dim errdir As String
-        Dim path2 As String
+        Dim tempfolder As String
         mynow = Now
         errstr = mynow.ToString("MM/dd/yyyy hh:mm") & "   " & errstr & vbCrLf
         ' The leading space makes a null ErrorLogfile become "" after Trim, so the default log
@@ -3528,14 +3528,14 @@ Public Class TiffDLL
             Dim fs As FileStream
             Dim sw As StreamWriter
             Try
-                path2 = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\ZalroLin\TiffDLL200"
+                tempfolder = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\ZalroLin\TiffDLL200"
                 Try
-                    If init.TemporaryFileFolder.Length > 2 Then path2 = init.TemporaryFileFolder
+                    If init.TemporaryFileFolder.Length > 2 Then tempfolder = init.TemporaryFileFolder
                 Catch ex As Exception
 
                 End Try
-                If Not System.IO.Directory.Exists(path2) Then System.IO.Directory.CreateDirectory(path2)
-                errdir = path2 & "\Errors"
+                If Not System.IO.Directory.Exists(tempfolder) Then System.IO.Directory.CreateDirectory(tempfolder)
+                errdir = tempfolder & "\Errors"
                 If Not System.IO.Directory.Exists(errdir) Then System.IO.Directory.CreateDirectory(errdir)
 
                 fs = New FileStream(errdir & "\errors.txt", FileMode.Append)
